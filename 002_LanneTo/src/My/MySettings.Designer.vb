@@ -31,3 +31,16 @@ Namespace My
         End Property
     End Class
 End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.LanneTo.My.MySettings
+            Get
+                Return Global.LanneTo.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
