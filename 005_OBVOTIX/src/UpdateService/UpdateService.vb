@@ -175,7 +175,7 @@ Namespace UpdateService
                     Return True
                 End If
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             End Try
             Return False
         End Function
@@ -359,7 +359,7 @@ Namespace UpdateService
                                     jmKeyServiceSelfUpdate,
                                     Update.MessageID, 100)
 
-                    EventLog.WriteEntry($"Failed to download the file: {Update.FilenameForUpdate}", EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry($"Failed to download the file: {Update.FilenameForUpdate}", EventLogs.UpdateService)
                     Return False
                 End If
 
@@ -378,7 +378,7 @@ Namespace UpdateService
                                     GALProgramOption.UpdateService,
                                     jmKeyServiceSelfUpdate,
                                     Update.MessageID, 100)
-                    EventLog.WriteEntry($"Update Failed. MD5 is not correct.", EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry($"Update Failed. MD5 is not correct.", EventLogs.UpdateService)
 
                     Return False
                 End If
@@ -492,8 +492,8 @@ Namespace UpdateService
 
             Catch ex As Exception
                 Try
-                    EventLog.WriteEntry($"RunSelfUpdate: Critical error during self-update process: {ex}. Failed.", EventLogs.UpdateService)
-                    EventLog.WriteEntry($"RunSelfUpdate: Stack trace: {ex.StackTrace}. Failed.", EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry($"RunSelfUpdate: Critical error during self-update process: {ex}. Failed.", EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry($"RunSelfUpdate: Stack trace: {ex.StackTrace}. Failed.", EventLogs.UpdateService)
 
                     UpdateServiceApiClient.SendProgressStatus(
                     $"RunSelfUpdate: Stack trace: {ex.StackTrace}" & ControlChars.NewLine &
@@ -528,7 +528,7 @@ Namespace UpdateService
                         existingVersion = parts(0)
                         previousMessageId = parts(1)
 
-                        EventLog.WriteEntry($"{ServiceName} update SUCCESS. " &
+                        Services.Diagnostics.EventLog.WriteEntry($"{ServiceName} update SUCCESS. " &
                           $"Self-update COMPLETED at {Now:G}. " &
                           $"Current Version:{UpdateServiceCurrentVersionInstalled}. " &
                           $"Previous version:{existingVersion}.", EventLogs.UpdateService)
@@ -569,7 +569,7 @@ Namespace UpdateService
                 ChangeServiceStatus(ServiceState.SERVICE_STOP_PENDING, 1000 * 100)
 
                 Beacon.StopHeartbeat()
-                EventLog.WriteEntry($"BelviZo STOPPED running. Date {Now:D} time {Now:t}.", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo STOPPED running. Date {Now:D} time {Now:t}.", EventLogs.UpdateService)
                 UpdateServiceApiClient.SendServiceStatus($"{ServiceName} is NOT RUNNING. Service stopped {Now:G}",
                                                          ClientID, "")
 
@@ -588,7 +588,7 @@ Namespace UpdateService
                 ChangeServiceStatus(ServiceState.SERVICE_STOPPED)
 
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             End Try
         End Sub
 
@@ -687,9 +687,9 @@ Namespace UpdateService
                 Beacon.StartHeartbeat()
                 logging &= $"Log - BeaconStart {If(Beacon.IsBeaconRunning, "OK", "NOT_RUNNING")}" & vbCrLf
 
-                EventLog.WriteEntry($"BelviZo STARTED running. " & $"Date {Now:D} time {Now:t} {vbCrLf} {logging}. VERSION {UpdateServiceCurrentVersionInstalled}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo STARTED running. " & $"Date {Now:D} time {Now:t} {vbCrLf} {logging}. VERSION {UpdateServiceCurrentVersionInstalled}", EventLogs.UpdateService)
             Catch ex As Exception
-                EventLog.WriteEntry(ex.Message & vbCrLf & ex.StackTrace & vbCrLf & logging, EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry(ex.Message & vbCrLf & ex.StackTrace & vbCrLf & logging, EventLogs.UpdateService)
             End Try
 
         End Sub
@@ -703,7 +703,7 @@ Namespace UpdateService
 
             Catch ex As Exception
                 Try
-                    EventLog.WriteEntry($"Error tmrRetrieveGalPCIpAddress: {ex}", EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry($"Error tmrRetrieveGalPCIpAddress: {ex}", EventLogs.UpdateService)
                 Catch
                 End Try
             Finally
@@ -732,8 +732,8 @@ Namespace UpdateService
                 ReceivedMessagesTracker.AddMessageIDs(messagesToProcess)
             Catch ex As Exception
                 Try
-                    EventLog.WriteEntry(ex.Message, EventLogs.UpdateService)
-                    EventLog.WriteEntry(ex.StackTrace, EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry(ex.Message, EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry(ex.StackTrace, EventLogs.UpdateService)
                 Catch
                 End Try
             End Try
@@ -833,7 +833,7 @@ Namespace UpdateService
                                         End If
 
                                     Catch ex As Exception
-                                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                                     End Try
 
 
@@ -918,7 +918,7 @@ Namespace UpdateService
                                         End If
 
                                     Catch ex As Exception
-                                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                                     End Try
                                 Case MessageTypes.UninstallStart
                                     Try
@@ -937,7 +937,7 @@ Namespace UpdateService
                                         updateSuccessful = True
                                         galUninstaller.RunWorkerAsync()
                                     Catch ex As Exception
-                                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                                     End Try
                                 Case MessageTypes.UpdateCode
 
@@ -999,7 +999,7 @@ Namespace UpdateService
                                         galInstallWorker.RunWorkerAsync()
 
                                     Catch ex As Exception
-                                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                                     End Try
                                 Case MessageTypes.GalProgramsInfoRequest
                                     Try
@@ -1007,7 +1007,7 @@ Namespace UpdateService
                                         updateSuccessful = True
 
                                     Catch ex As Exception
-                                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                                     End Try
                                 Case MessageTypes.HealthInfoRequest
                                     Try
@@ -1026,7 +1026,7 @@ Namespace UpdateService
                                         updateSuccessful = True
 
                                     Catch ex As Exception
-                                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                                     End Try
 
                                 Case MessageTypes.MachineInfoRequest
@@ -1057,12 +1057,12 @@ Namespace UpdateService
                         End If
 
                     Catch ex As Exception
-                        EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
+                        Services.Diagnostics.EventLog.WriteEntry($"{ex}", EventLogs.UpdateService)
                     End Try
 
                 Next
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             Finally
                 ' *** TIMER ---------------- NOTE: tmrListenForMessages Is STOPPED and STARTED AGAIN outside Loop
                 tmrListenForMessages.Start()
@@ -1111,21 +1111,21 @@ Namespace UpdateService
                             If deploymentInstructions Is Nothing Then
                                 ' Invalid file, delete and skip
                                 IO.File.Delete(mupdFile)
-                                EventLog.WriteEntry($"MUST UPDATE LOG. Failed to deserialize file: {IO.Path.GetFileName(mupdFile)}", EventLogs.UpdateService)
+                                Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. Failed to deserialize file: {IO.Path.GetFileName(mupdFile)}", EventLogs.UpdateService)
                                 Continue For
                             End If
 
                             ' Check if this update is already running
                             If GalInstallWorkers.ContainsKey(GetThreadWorkerID(deploymentInstructions.ProcessId, deploymentInstructions.GalProgram)) Then
                                 ' Already running, skip this file
-                                EventLog.WriteEntry($"MUST UPDATE LOG. Update {deploymentInstructions.ProcessId} is already running. Skipping file.", EventLogs.UpdateService)
+                                Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. Update {deploymentInstructions.ProcessId} is already running. Skipping file.", EventLogs.UpdateService)
                                 Continue For
                             End If
 
                             ' Check if update has expired
                             If deploymentInstructions.UpdateCanExpire AndAlso deploymentInstructions.UpdateExpiration < Now Then
                                 ' Update has expired, delete file and skip
-                                EventLog.WriteEntry($"MUST UPDATE LOG. Update {deploymentInstructions.ProcessId} has expired. Deleting file.", EventLogs.UpdateService)
+                                Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. Update {deploymentInstructions.ProcessId} has expired. Deleting file.", EventLogs.UpdateService)
                                 IO.File.Delete(mupdFile)
                                 Continue For
                             End If
@@ -1139,13 +1139,13 @@ Namespace UpdateService
 
                                     If installedVer >= targetVer Then
                                         ' Already at or above target version, delete file and skip
-                                        EventLog.WriteEntry($"MUST UPDATE LOG. {deploymentInstructions.GalProgram} version {installedVersion} is already installed (target: {deploymentInstructions.InstallVersion}). Deleting update file.", EventLogs.UpdateService)
+                                        Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. {deploymentInstructions.GalProgram} version {installedVersion} is already installed (target: {deploymentInstructions.InstallVersion}). Deleting update file.", EventLogs.UpdateService)
                                         IO.File.Delete(mupdFile)
                                         Continue For
                                     End If
                                 Catch ex As Exception
                                     ' Version comparison failed, proceed with update
-                                    EventLog.WriteEntry($"MUST UPDATE LOG. Version comparison failed: {ex.Message}. Proceeding with update.", EventLogs.UpdateService)
+                                    Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. Version comparison failed: {ex.Message}. Proceeding with update.", EventLogs.UpdateService)
                                 End Try
                             End If
 
@@ -1200,13 +1200,13 @@ Namespace UpdateService
                             GalInstallWorkers.Add(GetThreadWorkerID(galInstallWorker.ProcessId, galInstallWorker.GalProgram), galInstallWorker)
 
                             ' Start the update
-                            EventLog.WriteEntry($"MUST UPDATE LOG. Resuming update {deploymentInstructions.ProcessId} for {deploymentInstructions.GalProgram} version {deploymentInstructions.InstallVersion}", EventLogs.UpdateService)
+                            Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. Resuming update {deploymentInstructions.ProcessId} for {deploymentInstructions.GalProgram} version {deploymentInstructions.InstallVersion}", EventLogs.UpdateService)
 
                             galInstallWorker.RunWorkerAsync()
 
                         Catch ex As Exception
                             ' If we had an error processing this file, log it but continue with other files
-                            EventLog.WriteEntry($"Error processing file {ex.Message}", EventLogs.UpdateService)
+                            Services.Diagnostics.EventLog.WriteEntry($"Error processing file {ex.Message}", EventLogs.UpdateService)
                             If Not String.IsNullOrEmpty(tempDecryptedFile) AndAlso IO.File.Exists(tempDecryptedFile) Then
                                 Try
                                     IO.File.Delete(tempDecryptedFile)
@@ -1218,12 +1218,12 @@ Namespace UpdateService
 
                     Catch ex As Exception
                         ' Error accessing this file, log and continue
-                        EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                        Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
                     End Try
                 Next
 
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             Finally
                 ' *** TIMER restart ----------------
                 tmrCheckForFailedMustUpdates.Start()
@@ -1275,7 +1275,7 @@ Namespace UpdateService
 
 
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             Finally
                 tmrCheckTimers.Start()
             End Try
@@ -1290,7 +1290,7 @@ Namespace UpdateService
                 End If
             Catch ex As Exception
                 Try
-                    EventLog.WriteEntry($"Error starting ServiceAssistantMonitor: {ex} {ex.StackTrace} {ex.Message}", EventLogs.UpdateService)
+                    Services.Diagnostics.EventLog.WriteEntry($"Error starting ServiceAssistantMonitor: {ex} {ex.StackTrace} {ex.Message}", EventLogs.UpdateService)
                 Catch
                 End Try
             Finally
@@ -1301,7 +1301,7 @@ Namespace UpdateService
         Protected Overrides Sub OnContinue()
             Try
                 Beacon.StartHeartbeat()
-                EventLog.WriteEntry($"{ServiceName} is RESUMING. " &
+                Services.Diagnostics.EventLog.WriteEntry($"{ServiceName} is RESUMING. " &
                  $"Service resuming time {Now:G}" & " ClientID", EventLogs.UpdateService)
 
                 'In case an update command was not received yet, start listening and check for new updates to get.
@@ -1317,9 +1317,9 @@ Namespace UpdateService
                 $"Service resuming time {Now:G}",
                                      ClientID, "")
 
-                EventLog.WriteEntry($"BelviZo resuming normal operations.", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo resuming normal operations.", EventLogs.UpdateService)
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             End Try
         End Sub
 
@@ -1328,7 +1328,7 @@ Namespace UpdateService
                 Beacon.StopHeartbeat()
 
 
-                EventLog.WriteEntry($"BelviZo is paused.", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo is paused.", EventLogs.UpdateService)
                 tmrListenForMessages.Stop()
 
                 tmrRetrieveGalPCIpAddress.Stop()
@@ -1345,9 +1345,9 @@ Namespace UpdateService
                 UpdateServiceApiClient.SendServiceStatus(
                     $"{ServiceName} is PAUSED. Service paused time {Now:G}",
                     ClientID, "")
-                EventLog.WriteEntry($"BelviZo resuming normal operations.", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo resuming normal operations.", EventLogs.UpdateService)
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             End Try
         End Sub
 
@@ -1356,7 +1356,7 @@ Namespace UpdateService
                 Beacon.StopHeartbeat()
 
 
-                EventLog.WriteEntry($"BelviZo is shutdown.", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo is shutdown.", EventLogs.UpdateService)
 
                 tmrListenForMessages.Stop()
 
@@ -1375,10 +1375,10 @@ Namespace UpdateService
                     $"Service resuming time {Now:G}",
                     ClientID, "")
 
-                EventLog.WriteEntry($"BelviZo. System shutdown.", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"BelviZo. System shutdown.", EventLogs.UpdateService)
                 MyBase.OnShutdown()
             Catch ex As Exception
-                EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
+                Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             End Try
         End Sub
 

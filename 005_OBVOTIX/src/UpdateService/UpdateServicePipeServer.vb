@@ -76,7 +76,7 @@ Namespace UpdateService
                 IsPipeServerRunning = True
                 ' The listener runs in the background, so True means only that it was queued.
                 ' Errors inside the loop are logged and never reach this return value.
-                PipeServerListenerTask = Task.Run(Async Function() Await AcceptLoopAsync(CancellationToken).ConfigureAwait(False), CancellationToken)
+                PipeServerListenerTask = Task.Run(Function() AcceptLoopAsync(CancellationToken), CancellationToken)
                 Return True
 
             Catch ex As Exception
