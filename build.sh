@@ -7,6 +7,8 @@ root=$PWD
 projects=(
   001_OBVOTIX/src/OBVOTIX.vbproj
   002_LanneTo/src/LanneTo.vbproj
+  stubs/TaskScheduler/TaskScheduler.vbproj
+  005_OBVOTIX/src/OBVOTIX.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
