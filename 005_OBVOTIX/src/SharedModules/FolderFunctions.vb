@@ -19,7 +19,7 @@ Namespace Global.OBVOTIXSharedModules
                 If String.IsNullOrWhiteSpace(Folder) Then
                     Folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "GAL")
                 End If
-                Return Folder
+                Return Path.GetFullPath(Folder)
             End Get
         End Property
 

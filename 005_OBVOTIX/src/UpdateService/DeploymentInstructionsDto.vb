@@ -83,9 +83,9 @@ Public Class DeploymentInstructionsDto
             If IO.File.Exists(XmlFilePath) = True Then Exit Sub
             If Encrypt Then
                 Dim xmlFile As String = Me.XmlFileName
-                ' The plain XML is first written under a random ten-letter name, each letter A-Z
-                ' or a-z with even odds, so it never sits at the final name.
-                Me.XmlFileName = New String(Enumerable.Range(0, 10).Select(Function(i) ChrW(CInt(If(Rnd() < 0.5, 65 + Int(Rnd() * 26), 97 + Int(Rnd() * 26))))).ToArray())
+                ' The plain XML is first written under a random ten-character name, so it never
+                ' sits at the final name.
+                Me.XmlFileName = Guid.NewGuid().ToString("N").Substring(0, 10)
                 MyBase.WriteToFile()
                 ' Encrypts the temporary file into "<original name>.xml" in the same subfolder,
                 ' using the key read from the "enc" app setting.
