@@ -7,6 +7,7 @@ root=$PWD
 projects=(
   001_OBVOTIX/src/OBVOTIX.vbproj
   002_LanneTo/src/LanneTo.vbproj
+  003_OBVOTIXEstablishConnGalPC/src/OBVOTIXEstablishConnGalPC.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
