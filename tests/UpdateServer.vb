@@ -13,7 +13,7 @@ Public Class UpdateServerFixture
 
     Public Shared ReadOnly RepoRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
     Public ReadOnly DataDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), $"updateserver-{Guid.NewGuid():N}")).FullName
-    Private ReadOnly Server As Process
+    Private Server As Process
 
     Private Shared Function Listening() As Boolean
         Try
