@@ -66,12 +66,17 @@ Namespace P006
 
             Signal("USR1")
             Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is PAUSED")
+            ' Paused, it leaves a message queued past its timers' 15-second check; continued, it takes it.
+            Dim Request As String = Server.Queue("BelviZo", "Must_Stop_Install")
+            Thread.Sleep(20000)
+            Assert.Empty(Statuses(Server.Posted(Mark), Request))
             Signal("USR2")
             Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is RESUMING")
+            Server.WaitForPosted(Mark, "MessageProcessingStatus", "MessageStatus=Consumed", Request)
             StopService()
             Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is NOT RUNNING", Seconds:=1)
             ' One ClientID throughout, made from the machine's MachineGuid.
-            Assert.Single(Server.Posted(Mark).Select(Function(M) M.Element("MSGSND").Value).Distinct())
+            Assert.Single(Server.Posted(Mark).Where(Function(M) M.Element("MSGRCP").Value = "GALAppPublisher").Select(Function(M) M.Element("MSGSND").Value).Distinct())
         End Sub
 
         <Fact>

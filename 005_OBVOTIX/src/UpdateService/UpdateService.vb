@@ -1310,6 +1310,7 @@ Namespace UpdateService
 
                 tmrRetrieveGalPCIpAddress.Start()
                 tmrServiceAssistantMonitor.Start()
+                tmrCheckTimers.Start()
                 PipeServerCancelToken = New CancellationTokenSource()
                 PipeServer.StartServer(PipeServerCancelToken.Token)
                 UpdateServiceApiClient.SendServiceStatus(
@@ -1334,6 +1335,7 @@ Namespace UpdateService
                 tmrRetrieveGalPCIpAddress.Stop()
 
                 tmrServiceAssistantMonitor.Stop()
+                tmrCheckTimers.Stop()
                 PipeServerCancelToken?.Cancel()
                 PipeServer?.StopServer()
 
