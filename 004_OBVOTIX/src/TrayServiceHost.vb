@@ -241,6 +241,12 @@ Friend Class TrayServiceHost
             MasterPortal.LastUpdateTime = Now()
             InstalledPrograms.Add(GALProgramOption.MASTER_PORTAL, MasterPortal)
 
+            ' The progress form has its rows for these programs.
+            For Each Program In {GALProgramOption.PCJIMSMain, GALProgramOption.PCJIMSProsecutor, GALProgramOption.PCJIMSImaging, GALProgramOption.PCJIMSPublicDefender, GALProgramOption.PCJIMSJury, GALProgramOption.PCJIMSProbation, GALProgramOption.PCJIMSDropBox, GALProgramOption.PCJIMSBailiff, GALProgramOption.PCJIMSEpay}
+                Dim Version As String = IsApplicationInstalled(Program)
+                InstalledPrograms.Add(Program, New ProgramInfo With {.Program = Program, .Name = Program.ToString, .Version = Version, .IsInstalled = Version IsNot Nothing})
+            Next
+
         Catch ex As Exception
             OBVOTIXEventLog.WriteEntry($"{ex}")
         End Try
@@ -404,14 +410,20 @@ Friend Class TrayServiceHost
                         ' while showing does not make it appear again on the next pass.
                         ProcessedNotifications.Add(Notification.UniqueId)
                         SaveProcessedNotifications()
-                        ' The timeout never goes below 30. For example, 10 gives 30 and 60 gives
-                        ' 60.
-                        ShowNotificationBalloon(Notification.Title, Notification.Message, Math.Max(30, Notification.TimeoutSeconds))
+                        ' The balloon is shown from ProgressChanged, on the UI thread.
+                        bckCheckForUpdateNotifications.ReportProgress(0, Notification)
                     End If
                 Next
             End Using
         Catch ex As Exception
         End Try
+    End Sub
+
+    Private Sub bckCheckForUpdateNotifications_ProgressChanged(sender As Object, e As ComponentModel.ProgressChangedEventArgs) Handles bckCheckForUpdateNotifications.ProgressChanged
+        Dim Notification As EventLog.UpdateNotificationEventMessage = e.UserState
+        ' The timeout never goes below 30 s. For example, 10 gives 30 and 60 gives 60;
+        ' ShowBalloonTip takes milliseconds.
+        ShowNotificationBalloon(Notification.Title, Notification.Message, Math.Max(30, Notification.TimeoutSeconds) * 1000)
     End Sub
 
     Private Sub bckCheckProgress_DoWork(sender As Object, e As ComponentModel.DoWorkEventArgs) Handles bckCheckProgress.DoWork

@@ -881,11 +881,13 @@ Public Class frmProgress
     Private Sub frmProgress_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Hide instead of closing to preserve data
         Try
-            ' Every close request is cancelled, whatever the close reason. The form stays alive,
-            ' so ProgramData, the processed ids and the event log position carry over to the next
-            ' time it is shown.
-            e.Cancel = True
-            Me.Hide()
+            ' Only the user's close of this window is turned into a hide; the application's exit
+            ' closes it. The form stays alive, so ProgramData, the processed ids and the event log
+            ' position carry over to the next time it is shown.
+            If e.CloseReason = CloseReason.UserClosing Then
+                e.Cancel = True
+                Me.Hide()
+            End If
         Catch ex As Exception
             ' Errors are ignored
         End Try
