@@ -7,6 +7,7 @@ root=$PWD
 projects=(
   001_OBVOTIX/src/OBVOTIX.vbproj
   002_LanneTo/src/LanneTo.vbproj
+  004_OBVOTIX/src/OBVOTIX.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
@@ -17,6 +18,7 @@ done
 out=$root/out/test
 rm -rf "$out"; mkdir -p "$out"
 export MONO_EVENTLOG_TYPE="local:$out/eventlog"
+export MONO_REGISTRY_PATH="$out/registry"
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 status=0
 (cd "$out" && xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" "$root/tests/bin/Release/net48/Tests.dll" -noshadow -parallel none -xml "$out/results.xml") || status=$?
