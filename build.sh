@@ -10,6 +10,7 @@ projects=(
   stubs/TaskScheduler/TaskScheduler.vbproj
   005_OBVOTIX/src/OBVOTIX.vbproj
   004_OBVOTIX/src/OBVOTIX.vbproj
+  003_OBVOTIXEstablishConnGalPC/src/OBVOTIXEstablishConnGalPC.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
