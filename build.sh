@@ -9,6 +9,7 @@ projects=(
   002_LanneTo/src/LanneTo.vbproj
   stubs/TaskScheduler/TaskScheduler.vbproj
   005_OBVOTIX/src/OBVOTIX.vbproj
+  stubs/PipeClient/PipeClient.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
