@@ -3,9 +3,9 @@
 ' little-endian length and its bytes; the service sends a 32-byte challenge that the client sends
 ' back protected by DPAPI (machine scope); after that every message is XML protected the same way.
 '
-'   PipeClient [-command NAME] [-send TEXT] [-ack yes|no] [-seconds N]
+'   PipeClient [-send TEXT] [-command NAME] [-ack yes|no] [-seconds N]
 '
-' -command sends <Command name="NAME"/>, -send sends TEXT as it is; -ack answers acknowledgement
+' -send sends TEXT as it is, then -command sends <Command name="NAME"/>; -ack answers acknowledgement
 ' requests (unanswered without it); every message from the service is printed as one line. Runs
 ' until the service closes the pipe, or for N seconds.
 Imports System.IO.Pipes
@@ -33,8 +33,8 @@ Module PipeClient
         WriteFrame(ProtectedData.Protect(Challenge, Nothing, DataProtectionScope.LocalMachine))
         Console.WriteLine("Connected")
 
-        If Options.ContainsKey("command") Then Send($"<Command name=""{Options("command")}"" />")
         If Options.ContainsKey("send") Then Send(Options("send"))
+        If Options.ContainsKey("command") Then Send($"<Command name=""{Options("command")}"" />")
 
         Do
             Dim Frame As Byte() = ReadFrame()
@@ -75,7 +75,12 @@ Module PipeClient
         Dim Buffer(Count - 1) As Byte
         Dim Offset As Integer = 0
         While Offset < Count
-            Dim Read As Integer = Pipe.Read(Buffer, Offset, Count - Offset)
+            Dim Read As Integer
+            Try
+                Read = Pipe.Read(Buffer, Offset, Count - Offset)
+            Catch ex As IO.IOException
+                Return Nothing
+            End Try
             If Read = 0 Then Return Nothing
             Offset += Read
         End While

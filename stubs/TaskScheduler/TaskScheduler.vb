@@ -122,6 +122,17 @@ Namespace TaskScheduler
             Dim Task As XElement = XElement.Load(TaskFile)
             Dim Start As New ProcessStartInfo(Task.Element("Path").Value, Task.Element("Arguments").Value) With {
                 .WorkingDirectory = Task.Element("WorkingDirectory").Value, .UseShellExecute = False}
+            ' A .NET program runs through a copy of this runtime named like it, so that its process
+            ' bears the program's name (Process.GetProcessesByName) as on Windows.
+            If Start.FileName.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) Then
+                Dim Runtime As String = Path.Combine(Path.GetDirectoryName(TaskFile), "bin", Path.GetFileName(Start.FileName))
+                If Not File.Exists(Runtime) Then
+                    Directory.CreateDirectory(Path.GetDirectoryName(Runtime))
+                    File.Copy(Process.GetCurrentProcess().MainModule.FileName, Runtime)
+                End If
+                Start.Arguments = $"""{Start.FileName}"" {Start.Arguments}"
+                Start.FileName = Runtime
+            End If
             Process.Start(Start)?.Dispose()
             Task.SetElementValue("LastRunTime", Now.ToString("o"))
             Task.Save(TaskFile)

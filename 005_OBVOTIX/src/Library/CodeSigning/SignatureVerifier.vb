@@ -31,6 +31,10 @@ Namespace CodeSigning
 
         Private Shared Function SignerOf(FilePath As String) As X509Certificate
             Try
+                ' The signature must hold for the file as it is: Mono's Authenticode reader checks the
+                ' file's hash and the signature (Reason 0; 6 when only the root is not trusted here).
+                Dim Reader As New Mono.Security.Authenticode.AuthenticodeDeformatter(FilePath)
+                If Reader.Reason <> 0 AndAlso Reader.Reason <> 6 Then Return Nothing
                 Return X509Certificate.CreateFromSignedFile(FilePath)
             Catch ex As Exception
                 Return Nothing

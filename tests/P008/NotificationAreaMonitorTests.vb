@@ -1,0 +1,89 @@
+Imports System.IO
+Imports Xunit
+
+Namespace P008
+
+    ''' <summary>
+    ''' The service under mono-service, as a user starts it, from a copy of its folder that holds an
+    ''' assistant beside it (the stand-in pipe client under the name OBVOTIXNotificationArea.exe); the
+    ''' service's exe is signed with the test certificate (stubs/CodeSigning/sign.sh).
+    ''' </summary>
+    <Collection("Desktop")>
+    Public Class NotificationAreaMonitorTests
+        Implements IDisposable
+
+        Private ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        Private ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), $"monitor-{Guid.NewGuid():N}")).FullName
+
+        ''' <summary>Assistant processes started from this test's folder.</summary>
+        Private Function Assistants() As Process()
+            Return Process.GetProcessesByName("OBVOTIXNotificationArea").Where(Function(P) File.ReadAllText($"/proc/{P.Id}/cmdline").Contains(Folder)).ToArray()
+        End Function
+
+        Private Sub Run(FileName As String, Arguments As String, Optional Environment As String = Nothing)
+            Dim Info As New ProcessStartInfo(FileName, Arguments) With {.UseShellExecute = False}
+            If Environment IsNot Nothing Then Info.EnvironmentVariables(Environment.Split("="c)(0)) = Environment.Split("="c)(1)
+            Using Started As Process = Process.Start(Info)
+                Started.WaitForExit(60000)
+            End Using
+        End Sub
+
+        ''' <summary>Runs the service until Done holds or 60 s pass, then stops it as mono-service does.</summary>
+        Private Sub RunService(Signers As String(), Done As Func(Of Boolean))
+            Dim Service As String = Path.Combine(Folder, "service")
+            If Directory.Exists(Service) Then Directory.Delete(Service, True)
+            Directory.CreateDirectory(Service)
+            For Each Part As String In Directory.GetFiles(Path.Combine(Root, "005_OBVOTIX", "src", "bin", "Release", "net48"))
+                File.Copy(Part, Path.Combine(Service, Path.GetFileName(Part)))
+            Next
+            File.Copy(Path.Combine(Root, "stubs", "PipeClient", "bin", "Release", "net48", "PipeClient.exe"), Path.Combine(Service, "OBVOTIXNotificationArea.exe"))
+            For Each Signer As String In Signers
+                Run("sh", $"""{Path.Combine(Root, "stubs", "CodeSigning", "sign.sh")}"" ""{Path.Combine(Service, Signer.Split(":"c)(0))}""", $"SIGNING_DIR={Path.Combine(Folder, Signer.Split(":"c)(1))}")
+            Next
+            Dim Info As New ProcessStartInfo("mono-service", $"--no-daemon ""-l:{Path.Combine(Folder, "lock")}"" ""{Path.Combine(Service, "BelviZo.exe")}""") With {.UseShellExecute = False}
+            Info.EnvironmentVariables("TASKSCHEDULER_DIR") = Path.Combine(Folder, "tasks")
+            Using Running As Process = Process.Start(Info)
+                Dim Deadline As Date = Now.AddSeconds(60)
+                While Not Done() AndAlso Now < Deadline
+                    Threading.Thread.Sleep(500)
+                End While
+                Run("kill", Running.Id.ToString())
+                Running.WaitForExit(20000)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub RestartsTheAssistantThroughATaskOnlyWhenSignedLikeTheService()
+            Dim Started As Date = Now
+            Dim Refused As Func(Of Boolean) = Function() EventLog.Exists("OBVOTIX") AndAlso New EventLog("OBVOTIX").Entries.Cast(Of EventLogEntry)().Any(
+                Function(Entry) Entry.TimeWritten >= Started.AddSeconds(-1) AndAlso Entry.Message.StartsWith("Failed to restart OBVOTIXNotificationArea.exe"))
+            ' Unsigned, and signed by another certificate: not started.
+            RunService({"BelviZo.exe:key"}, Refused)
+            Assert.True(Refused())
+            Started = Now
+            RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:other"}, Refused)
+            Assert.True(Refused())
+            Assert.Empty(Assistants())
+
+            Dim Runtimes As String() = {}
+            Dim FirstSeen As Date = Date.MaxValue
+            RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:key"}, Function()
+                                                                                    Runtimes = Assistants().Select(Function(P) P.MainModule.FileName).ToArray()
+                                                                                    If Runtimes.Any() AndAlso FirstSeen = Date.MaxValue Then FirstSeen = Now
+                                                                                    Return Now.AddSeconds(-8) > FirstSeen
+                                                                                End Function)
+            ' Started once (the next check, 5 s on, finds it running), by the task stand-in, through
+            ' the runtime that the stand-in names after the program.
+            Assert.StartsWith(Path.Combine(Folder, "tasks"), Runtimes.Single())
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            For Each Assistant As Process In Assistants()
+                Assistant.Kill()
+            Next
+            Directory.Delete(Folder, True)
+        End Sub
+
+    End Class
+
+End Namespace
