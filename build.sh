@@ -11,6 +11,7 @@ projects=(
   005_OBVOTIX/src/OBVOTIX.vbproj
   004_OBVOTIX/src/OBVOTIX.vbproj
   003_OBVOTIXEstablishConnGalPC/src/OBVOTIXEstablishConnGalPC.vbproj
+  stubs/PipeClient/PipeClient.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
