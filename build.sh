@@ -7,6 +7,7 @@ root=$PWD
 projects=(
   001_OBVOTIX/src/OBVOTIX.vbproj
   002_LanneTo/src/LanneTo.vbproj
+  stubs/InstallUtil/InstallUtilHost.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do

@@ -36,6 +36,9 @@ Public Class ManifestXmlReader
                         CurrentElement = Reader.LocalName
 
                         Select Case CurrentElement
+                            Case "UpdateManifest"
+                                Dim GeneratedUtc As Date
+                                If Date.TryParse(Reader.GetAttribute("GeneratedUtc"), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AdjustToUniversal, GeneratedUtc) Then Manifest.ManifestGeneratedUtc = GeneratedUtc
                             ' Program text fields are taken only between the Program start tag and
                             ' the Files start tag.
                             Case "Program" : InProgram = True : InFile = False
