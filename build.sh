@@ -10,6 +10,7 @@ projects=(
   stubs/TaskScheduler/TaskScheduler.vbproj
   005_OBVOTIX/src/OBVOTIX.vbproj
   stubs/InstallUtil/InstallUtilHost.vbproj
+  examples/ManifestCheck/ManifestCheck.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do

@@ -18,7 +18,8 @@ Module InstallUtilHost
                     Dim Attribute = InstallerType.GetCustomAttributes(GetType(RunInstallerAttribute), True).OfType(Of RunInstallerAttribute)().FirstOrDefault()
                     If Attribute Is Nothing OrElse Not Attribute.RunInstaller OrElse Not GetType(Installer).IsAssignableFrom(InstallerType) Then Continue For
                     Using Root As Installer = CType(Activator.CreateInstance(InstallerType), Installer)
-                        Root.Context = New InstallContext(Nothing, {$"/assemblypath={AssemblyPath}"})
+                        Root.Context = New InstallContext()
+                        Root.Context.Parameters("assemblypath") = AssemblyPath
                         If Uninstalling Then Uninstall(Root, New Hashtable()) Else Install(Root, New Hashtable())
                     End Using
                 Next
@@ -47,13 +48,9 @@ Module InstallUtilHost
         Raise(Item, "OnAfterInstall", State)
     End Sub
 
-    ''' <summary>Children go in reverse order, and a service is stopped before it is removed.</summary>
+    ''' <summary>Children go in reverse order; a service is stopped before it is removed.</summary>
     Private Sub Uninstall(Item As Installer, State As IDictionary)
         Raise(Item, "OnBeforeUninstall", State)
-        For Each Child As Installer In Item.Installers.Cast(Of Installer)().Reverse()
-            Child.Context = Item.Context
-            Uninstall(Child, State)
-        Next
         If TypeOf Item Is ServiceInstaller Then
             Dim ServiceName As String = CType(Item, ServiceInstaller).ServiceName
             If ServiceControl("query", ServiceName).Contains("RUNNING") Then ServiceControl("stop", ServiceName)
@@ -64,6 +61,10 @@ Module InstallUtilHost
         ElseIf Not TypeOf Item Is ServiceProcessInstaller Then
             Item.Uninstall(State)
         End If
+        For Each Child As Installer In Item.Installers.Cast(Of Installer)().Reverse()
+            Child.Context = Item.Context
+            Uninstall(Child, State)
+        Next
         Raise(Item, "OnAfterUninstall", State)
     End Sub
 
