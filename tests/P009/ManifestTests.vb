@@ -91,7 +91,7 @@ Namespace P009
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Registry.LocalMachine.DeleteSubKeyTree(UninstallKey, False)
-            Registry.LocalMachine.DeleteSubKeyTree(SettingsKey, False)
+            Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\GALTest", False)
             Directory.Delete(WorkDir, True)
         End Sub
 
