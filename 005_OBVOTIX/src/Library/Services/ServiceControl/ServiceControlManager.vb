@@ -1,10 +1,8 @@
-Imports System.Configuration.Install
-Imports System.ServiceProcess
-
 Namespace Services.ServiceControl
 
     ''' <summary>
-    ''' Asks the system's service manager about services and removes one.
+    ''' Asks the system's service manager, through its control tool sc.exe, about services and
+    ''' removes one.
     ''' </summary>
     Public NotInheritable Class ServiceControlManager
 
@@ -12,23 +10,26 @@ Namespace Services.ServiceControl
         End Sub
 
         Public Shared Function IsServiceInstalled(ServiceName As String) As Boolean
-            Return ServiceController.GetServices().Any(Function(Service) String.Equals(Service.ServiceName, ServiceName, StringComparison.OrdinalIgnoreCase))
+            Return ServiceControl("query", ServiceName) = 0
         End Function
 
         ''' <summary>
         ''' Stops the service if it runs, then removes its registration.
         ''' </summary>
         Public Shared Sub UninstallService(ServiceName As String)
-            Using Service As New ServiceController(ServiceName)
-                If Service.Status <> ServiceControllerStatus.Stopped Then
-                    Service.Stop()
-                    Service.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
-                End If
-            End Using
-            Using Remover As New ServiceInstaller With {.ServiceName = ServiceName, .Context = New InstallContext()}
-                Remover.Uninstall(Nothing)
-            End Using
+            ServiceControl("stop", ServiceName)
+            If ServiceControl("delete", ServiceName) <> 0 Then Throw New InvalidOperationException($"The service {ServiceName} could not be removed.")
         End Sub
+
+        ''' <summary>sc.exe's exit code: 0 on success.</summary>
+        Private Shared Function ServiceControl(Command As String, ServiceName As String) As Integer
+            Using Tool As Process = Process.Start(New ProcessStartInfo("sc.exe", $"{Command} ""{ServiceName}""") With {
+                .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True})
+                Tool.StandardOutput.ReadToEnd()
+                Tool.WaitForExit()
+                Return Tool.ExitCode
+            End Using
+        End Function
 
     End Class
 
