@@ -12,6 +12,8 @@ projects=(
   004_OBVOTIX/src/OBVOTIX.vbproj
   003_OBVOTIXEstablishConnGalPC/src/OBVOTIXEstablishConnGalPC.vbproj
   stubs/PipeClient/PipeClient.vbproj
+  stubs/InstallUtil/InstallUtilHost.vbproj
+  examples/ManifestCheck/ManifestCheck.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
