@@ -15,6 +15,9 @@ Public Class frmProgressFindDns
         ControlBox = False
         pbProgress.Maximum = maxValue
         Controls.Add(pbProgress)
+        ' With its handle made here on its own thread, progress from other threads always comes
+        ' through Invoke, so the bar never fills and closes the form before ShowDialog shows it.
+        CreateHandle()
     End Sub
 
     Public ReadOnly Property MaximumProgress As Integer
@@ -23,8 +26,15 @@ Public Class frmProgressFindDns
         End Get
     End Property
 
+    ''' <summary>
+    ''' When full, the window closes and its handle goes at once: Mono never fails an Invoke that lands
+    ''' after the form's thread stops, so a later Invoke must find no handle and fail at once.
+    ''' </summary>
     Public Sub AddProgress(value As Integer)
         pbProgress.Value = Math.Min(pbProgress.Value + value, pbProgress.Maximum)
-        If pbProgress.Value = pbProgress.Maximum Then Close()
+        If pbProgress.Value = pbProgress.Maximum Then
+            Close()
+            If IsHandleCreated Then DestroyHandle()
+        End If
     End Sub
 End Class
