@@ -25,7 +25,7 @@ Namespace P007
         Public Sub New(Server As UpdateServerFixture)
             Me.Server = Server
             Mark = Server.LastId()
-            ' A new copy of the service has read nothing yet: what earlier tests left queued goes first.
+            ' A new copy of the service has read nothing yet, so what earlier tests left queued is cleared.
             Array.ForEach(Directory.GetFiles(Directory.CreateDirectory(Path.Combine(Server.DataDir, "queue", "BelviZo")).FullName), AddressOf File.Delete)
             For Each Built As String In Directory.GetFiles(Path.GetDirectoryName(PartExe("005_OBVOTIX", "BelviZo.exe")))
                 File.Copy(Built, Path.Combine(ServiceDir, Path.GetFileName(Built)))
