@@ -210,7 +210,7 @@ Public Class InstallWorker
                         End If
                         SendProgress(OperationStatus.InProgress, $"File {Filename} downloaded successfully.", Date.Now, 32, PropertyVarGalProgramOption, "Preparing", InstallVersion, $"File {Filename} downloaded successfully.")
                         ' Check installed version
-                        If GalProgramUtilities.AreVersionsSame(GalProgramUtilities.GetVersionFromFilename(GalProgram), GalProgramUtilities.GetInstalledGalProgramVersion(GalProgram)) Then
+                        If GalProgramUtilities.AreVersionsSame(GalProgramUtilities.GetVersionFromFilename(Filename), GalProgramUtilities.GetInstalledGalProgramVersion(GalProgram)) Then
                             If Not AllowSameVersionReinstall Then
                                 Throw New Exception($"Based on the configuration save version reinstall is not permitted.")
                             End If
@@ -218,7 +218,7 @@ Public Class InstallWorker
                         End If
                         'Security check begin'
                         SendProgress(OperationStatus.InProgress, $"Performing MD5 security check on {Filename}.", Date.Now, 40, PropertyVarGalProgramOption, "Preparing", InstallVersion, $"Security check.")
-                        If GalProgramUtilities.CheckMD5(FilenameMD5, downloadFilePath) And VerifyChecksumBeforeInstall Then
+                        If Not VerifyChecksumBeforeInstall OrElse GalProgramUtilities.CheckMD5(FilenameMD5, downloadFilePath) Then
                             SendProgress(OperationStatus.InProgress, $"MD5 is correct.", Now, 42, PropertyVarGalProgramOption, "Preparing", InstallVersion, $"Security check - success.")
                             If VerifyUpdateFileSize Then
                                 ' Verify the size of downloaded file

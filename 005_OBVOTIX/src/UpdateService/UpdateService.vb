@@ -902,8 +902,8 @@ Namespace UpdateService
                                                 galUpdateWorker.UpdateExpiration = If(SelfUpdateMessage.UpdateCanExpire,
                                                     SelfUpdateMessage.UpdateExpiration, Now.AddYears(20))
                                                 galUpdateWorker.WaitForGALProcessExit = SelfUpdateMessage.WaitForGALProcessExit
-                                                galUpdateWorker.ShowNotificationBeforeUpdate = SelfUpdateMessage.ShowNotificationAfterUpdate
-                                                galUpdateWorker.ShowNotificationAfterUpdate = SelfUpdateMessage.ShowNotificationBeforeUpdate
+                                                galUpdateWorker.ShowNotificationBeforeUpdate = SelfUpdateMessage.ShowNotificationBeforeUpdate
+                                                galUpdateWorker.ShowNotificationAfterUpdate = SelfUpdateMessage.ShowNotificationAfterUpdate
                                                 galUpdateWorker.RequireRebootAfterUpdate = SelfUpdateMessage.RequireRebootAfterUpdate
                                                 galUpdateWorker.SendProgressMessagesToMsgQue = SelfUpdateMessage.SendProgressMessagesToMsgQue
 
@@ -990,8 +990,8 @@ Namespace UpdateService
                                         galInstallWorker.UpdateExpiration = If(SelfUpdateMessage.UpdateCanExpire,
                                             SelfUpdateMessage.UpdateExpiration, Now.AddYears(20))
                                         galInstallWorker.WaitForGALProcessExit = SelfUpdateMessage.WaitForGALProcessExit
-                                        galInstallWorker.ShowNotificationBeforeUpdate = SelfUpdateMessage.ShowNotificationAfterUpdate
-                                        galInstallWorker.ShowNotificationAfterUpdate = SelfUpdateMessage.ShowNotificationBeforeUpdate
+                                        galInstallWorker.ShowNotificationBeforeUpdate = SelfUpdateMessage.ShowNotificationBeforeUpdate
+                                        galInstallWorker.ShowNotificationAfterUpdate = SelfUpdateMessage.ShowNotificationAfterUpdate
                                         galInstallWorker.RequireRebootAfterUpdate = SelfUpdateMessage.RequireRebootAfterUpdate
 
                                         GalInstallWorkers.Add(GetThreadWorkerID(SelfUpdateMessage.MessageID, SelfUpdateMessage.GalProgram), galInstallWorker)

@@ -222,7 +222,7 @@ Public Class UpdateServiceApiClient
                                                 LstMessages.Add(NotMsg)
                                                 NotMsg.ParseMessageText(MessageXmlNode.SelectSingleNode("MSGTXT").InnerText.Trim)
                                                 MessageAdded = True
-                                            Case OBVOTIX.Galque.MessageTypes.UpdateMessage
+                                            Case OBVOTIX.Galque.MessageTypes.UpdateMessage, OBVOTIX.Galque.MessageTypes.UpdateCode, OBVOTIX.Galque.MessageTypes.ServUpdateCode
                                                 UpdateMsg = New OBVOTIX.Galque.UpdateMessage With {.MessageID = MessageId}
                                                 [Enum].TryParse(Of OBVOTIX.Galque.MessageTypes)(MessageXmlNode.SelectSingleNode("MSGTYP").InnerText.Trim, UpdateMsg.MessageType)
                                                 UpdateMsg.MessageType = MessageType
