@@ -15,6 +15,7 @@ projects=(
   stubs/PipeClient/PipeClient.vbproj
   stubs/InstallUtil/InstallUtilHost.vbproj
   examples/ManifestCheck/ManifestCheck.vbproj
+  stubs/Installer/Installer.vbproj
   tests/Tests.vbproj
 )
 for p in "${projects[@]}"; do
