@@ -28,7 +28,7 @@ Namespace P008
             End Using
         End Sub
 
-        ''' <summary>Runs the service until Done holds or 60 s pass, then stops it as mono-service does.</summary>
+        ''' <summary>Runs the service until Done holds or 150 s pass (a failed restart is tried again 65 s on), then stops it as mono-service does.</summary>
         Private Sub RunService(Signers As String(), Done As Func(Of Boolean))
             Dim Service As String = Path.Combine(Folder, "service")
             If Directory.Exists(Service) Then Directory.Delete(Service, True)
@@ -43,7 +43,7 @@ Namespace P008
             Dim Info As New ProcessStartInfo("mono-service", $"--no-daemon ""-l:{Path.Combine(Folder, "lock")}"" ""{Path.Combine(Service, "BelviZo.exe")}""") With {.UseShellExecute = False}
             Info.EnvironmentVariables("TASKSCHEDULER_DIR") = Path.Combine(Folder, "tasks")
             Using Running As Process = Process.Start(Info)
-                Dim Deadline As Date = Now.AddSeconds(60)
+                Dim Deadline As Date = Now.AddSeconds(150)
                 While Not Done() AndAlso Now < Deadline
                     Threading.Thread.Sleep(500)
                 End While
