@@ -151,7 +151,10 @@ Namespace P006
                 InProcess.Invoke("OnStop")
                 Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is NOT RUNNING")
             Finally
-                AppDomain.Unload(Domain)
+                ' Mono's unload can wait for ever on a service thread blocked in a native call.
+                Dim Unloading As New Thread(Sub() AppDomain.Unload(Domain)) With {.IsBackground = True}
+                Unloading.Start()
+                Unloading.Join(30000)
                 If Not Server.IsRunning Then Server.StartServer()
             End Try
         End Sub

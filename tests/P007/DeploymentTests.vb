@@ -201,7 +201,10 @@ Namespace P007
                 Assert.Single(Reports(Expiring), Function(Line) Line.Contains("Starting "))
                 InProcess.Invoke("OnStop")
             Finally
-                AppDomain.Unload(Domain)
+                ' Mono's unload can wait for ever on a service thread blocked in a native call.
+                Dim Unloading As New Threading.Thread(Sub() AppDomain.Unload(Domain)) With {.IsBackground = True}
+                Unloading.Start()
+                Unloading.Join(30000)
             End Try
         End Sub
 
