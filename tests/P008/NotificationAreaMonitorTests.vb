@@ -28,7 +28,8 @@ Namespace P008
             End Using
         End Sub
 
-        ''' <summary>Runs the service until Done holds or 150 s pass (a failed restart is tried again 65 s on), then stops it as mono-service does.</summary>
+        ''' <summary>Runs the service until Done holds or 150 s pass (a failed restart is tried again 65 s on), then stops it as mono-service does; its lock file goes with its folder (a
+        ''' service killed before its signal handler is set leaves the file, and mono-service then refuses to start).</summary>
         Private Sub RunService(Signers As String(), Done As Func(Of Boolean))
             Dim Service As String = Path.Combine(Folder, "service")
             If Directory.Exists(Service) Then Directory.Delete(Service, True)
@@ -40,7 +41,7 @@ Namespace P008
             For Each Signer As String In Signers
                 Run("sh", $"""{Path.Combine(Root, "stubs", "CodeSigning", "sign.sh")}"" ""{Path.Combine(Service, Signer.Split(":"c)(0))}""", $"SIGNING_DIR={Path.Combine(Folder, Signer.Split(":"c)(1))}")
             Next
-            Dim Info As New ProcessStartInfo("mono-service", $"--no-daemon ""-l:{Path.Combine(Folder, "lock")}"" ""{Path.Combine(Service, "BelviZo.exe")}""") With {.UseShellExecute = False}
+            Dim Info As New ProcessStartInfo("mono-service", $"--no-daemon ""-l:{Path.Combine(Service, "lock")}"" ""{Path.Combine(Service, "BelviZo.exe")}""") With {.UseShellExecute = False}
             Info.EnvironmentVariables("TASKSCHEDULER_DIR") = Path.Combine(Folder, "tasks")
             Using Running As Process = Process.Start(Info)
                 Dim Deadline As Date = Now.AddSeconds(150)
@@ -54,15 +55,15 @@ Namespace P008
 
         <Fact>
         Public Sub RestartsTheAssistantThroughATaskOnlyWhenSignedLikeTheService()
-            Dim Started As Date = Now
-            Dim Refused As Func(Of Boolean) = Function() EventLog.Exists("OBVOTIX") AndAlso New EventLog("OBVOTIX").Entries.Cast(Of EventLogEntry)().Any(
-                Function(Entry) Entry.TimeWritten >= Started.AddSeconds(-1) AndAlso Entry.Message.StartsWith("Failed to restart OBVOTIXNotificationArea.exe"))
+            Dim Refusals As Func(Of Integer) = Function() If(EventLog.Exists("OBVOTIX"), New EventLog("OBVOTIX").Entries.Cast(Of EventLogEntry)().Count(
+                Function(Entry) Entry.Message.StartsWith("Failed to restart OBVOTIXNotificationArea.exe")), 0)
             ' Unsigned, and signed by another certificate: not started.
-            RunService({"BelviZo.exe:key"}, Refused)
-            Assert.True(Refused())
-            Started = Now
-            RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:other"}, Refused)
-            Assert.True(Refused())
+            Dim Before As Integer = Refusals()
+            RunService({"BelviZo.exe:key"}, Function() Refusals() > Before)
+            Assert.True(Refusals() > Before)
+            Before = Refusals()
+            RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:other"}, Function() Refusals() > Before)
+            Assert.True(Refusals() > Before)
             Assert.Empty(Assistants())
 
             Dim Runtimes As String() = {}
