@@ -27,15 +27,6 @@ Namespace P002
         End Sub
 
         <Fact>
-        Public Sub NameNotOnTheListWritesNothing()
-            StartPicker($"-file ""{OutFile}""")
-            XDoTool("type --delay 50 Cooks")
-            XDoTool("key Tab space")
-            Assert.False(Picker.WaitForExit(3000))
-            Assert.False(File.Exists(OutFile))
-        End Sub
-
-        <Fact>
         Public Sub ClosingWithoutCountyWarnsOnceThenAsks()
             Dim Window As String = StartPicker($"-file ""{OutFile}""")
             CloseWindow(Window)
@@ -63,6 +54,27 @@ Namespace P002
         Public Sub Dispose() Implements IDisposable.Dispose
             If Not Picker.HasExited Then Picker.Kill()
             File.Delete(OutFile)
+        End Sub
+
+    End Class
+
+    ''' <summary>The picker's form in the tests' process, for what a user's keys cannot reach.</summary>
+    Public Class ProvideCountyFormTests
+        Inherits TrayTest
+
+        <Fact>
+        Public Sub NameNotOnTheListWritesNothing()
+            If Elsewhere() Then Return
+            Dim OutFile As String = Path.Combine(Path.GetTempPath(), $"county-{Guid.NewGuid():N}.txt")
+            RunUi(Sub()
+                      Dim Picker As New LanneTo.frmProvideCounty
+                      Picker.GetType().GetField("OutputFilePath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(Picker, OutFile)
+                      Picker.Show()
+                      Picker.cboCounties.Text = "Cooks"
+                      Assert.False(Picker.btnContinue.Enabled)
+                      Raise(Picker, "btnContinue_Click")
+                  End Sub)
+            Assert.False(File.Exists(OutFile))
         End Sub
 
     End Class

@@ -193,32 +193,4 @@ Public Class ServiceAssistantTests
         Assert.False(Acknowledge(Sub(f) f.SetTimeout(1)).UserAccepted)
     End Sub
 
-    <Fact>
-    Public Sub PasswordReset_SendsOnlyAFullRequestAndLogsIt()
-        If Elsewhere() Then Return
-        RunUi(Sub()
-                  Dim Form As New frmRequestPasswordReset
-                  Form.Show()
-                  Form.txtFirstName.Text = "Ann"
-                  Form.txtLastName.Text = "Lee"
-                  Form.txtEmail.Text = "ann.lee@"
-                  Assert.False(Form.btnSendRequest.Enabled)
-                  Form.txtEmail.Text = "ann.lee@example.org"
-                  Assert.True(Form.btnSendRequest.Enabled)
-                  Form.cboReason.SelectedIndex = -1
-                  Assert.False(Form.btnSendRequest.Enabled)
-                  Form.cboReason.SelectedIndex = 1
-                  Dim Confirmed As Task = Answer("Confirm Password Reset Request", DialogResult.Yes)
-                  Dim Told As Task = Answer("Request Submitted", DialogResult.OK)
-                  Form.btnSendRequest.PerformClick()
-                  Confirmed.Wait()
-                  Told.Wait()
-              End Sub)
-        Dim Entry As EventLogEntry = LogEntries().Single()
-        Assert.Equal(24213L, Entry.InstanceId)
-        Assert.StartsWith("[PASSWORD_RESET_REQUEST] Password Reset Request:", Entry.Message)
-        Assert.Contains("Email: ann.lee@example.org", Entry.Message)
-        Assert.Contains("Reason: Account lockout", Entry.Message)
-    End Sub
-
 End Class

@@ -1,11 +1,13 @@
 #!/usr/bin/env bash
-# Writes one entry to the product's event log through the Service Assistant's own library, for a try
-# (use the tray's MONO_EVENTLOG_TYPE):
+# Stand-in for the update service's version that writes the Service Assistant's event-log entries
+# (progress, notifications, acknowledgement requests), which is not in this repository. Writes one
+# entry to the product's event log through the Service Assistant's own library, for a try (use the
+# tray's MONO_EVENTLOG_TYPE):
 #   send-entry.sh progress PROGRAM STATUS PERCENT [VERSION]   e.g. progress PCJIMSJury Updating 40 2.0
 #   send-entry.sh notify TITLE TEXT [SECONDS]
 #   send-entry.sh ask [ID]                                     an acknowledgement request
 set -euo pipefail
-exe=$(dirname "$0")/src/bin/Release/net48/OBVOTIXNotificationArea.exe
+exe=$(dirname "$0")/../../004_OBVOTIX/src/bin/Release/net48/OBVOTIXNotificationArea.exe
 ns=OBVOTIX.EventLog
 case "${1:-}" in
   progress) code="$ns.UpdateProgressEventMessage.SendProgress($ns.ServiceLogs.OBVOTIXService, OBVOTIXSharedModules.GALProgramOption.$2, $ns.UpdateProgressEventMessage.ProgressStatus.$3, $4, \"${5:-}\", \"\");" ;;
