@@ -9,6 +9,7 @@ projects=(
   001_OBVOTIX/src/OBVOTIX.vbproj
   002_LanneTo/src/LanneTo.vbproj
   stubs/TaskScheduler/TaskScheduler.vbproj
+  stubs/WindowsHost/WindowsHost.vbproj
   005_OBVOTIX/src/OBVOTIX.vbproj
   004_OBVOTIX/src/OBVOTIX.vbproj
   003_OBVOTIXEstablishConnGalPC/src/OBVOTIXEstablishConnGalPC.vbproj

@@ -62,7 +62,7 @@ Namespace P006
             Dim Status As List(Of XElement) = Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is ", Count:=2)
             Assert.StartsWith("ServiceStatus=BelviZo is STARTING", Status(0).Element("MSGTXT").Value)
             Assert.StartsWith("ServiceStatus=BelviZo is RUNNING", Status(1).Element("MSGTXT").Value)
-            Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "Heartbeat=")
+            Assert.Contains($"##OSVER={Environment.OSVersion.Version}##", Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "Heartbeat=")(0).Element("MSGTXT").Value)
 
             Signal("USR1")
             Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is PAUSED")
@@ -118,7 +118,8 @@ Namespace P006
                 Dim HealthRequest As String = Server.Queue("BelviZo", "HealthInfoRequest")
 
                 Dim Machine As String = Server.WaitForPosted(Mark, "ClientMachineInformation", "", MachineRequest)(0).Element("MSGTXT").Value
-                Assert.Contains($"CLNM={Environment.MachineName}##LOGUSR={Environment.UserName}", Machine)
+                Assert.Contains($"##OSVER={Environment.OSVersion.Version}##OSARC={If(Environment.Is64BitOperatingSystem, "64-bit", "32-bit")}##CLNM={Environment.MachineName}##LOGUSR={Environment.UserName}", Machine)
+                Assert.DoesNotContain("UNKNOWN", Machine)
                 Server.WaitForPosted(Mark, "GalProgamInformation", "Pretrial=7.1.2", ProgramsRequest)
                 ' One report per entry of the product's event log, among them the service's start.
                 Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "EntryText=BelviZo STARTED running", HealthRequest, Seconds:=60)

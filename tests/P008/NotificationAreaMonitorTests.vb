@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Xml.Linq
 Imports Xunit
 
 Namespace P008
@@ -39,7 +40,14 @@ Namespace P008
             Next
             File.Copy(Path.Combine(Root, "stubs", "PipeClient", "bin", "Release", "net48", "PipeClient.exe"), Path.Combine(Service, "OBVOTIXNotificationArea.exe"))
             For Each Signer As String In Signers
-                Run("sh", $"""{Path.Combine(Root, "stubs", "CodeSigning", "sign.sh")}"" ""{Path.Combine(Service, Signer.Split(":"c)(0))}""", $"SIGNING_DIR={Path.Combine(Folder, Signer.Split(":"c)(1))}")
+                Dim Signed As String = Path.Combine(Service, Signer.Split(":"c)(0))
+                Run("sh", $"""{Path.Combine(Root, "stubs", "CodeSigning", "sign.sh")}"" ""{Signed}""", $"SIGNING_DIR={Path.Combine(Folder, Signer.Split(":"c)(1))}")
+                If Signer.EndsWith(":altered") Then
+                    ' One byte of the signature's RSA value, which ends the file.
+                    Dim Bytes As Byte() = File.ReadAllBytes(Signed)
+                    Bytes(Bytes.Length - 20) = Bytes(Bytes.Length - 20) Xor CByte(1)
+                    File.WriteAllBytes(Signed, Bytes)
+                End If
             Next
             Dim Info As New ProcessStartInfo("mono-service", $"--no-daemon ""-l:{Path.Combine(Service, "lock")}"" ""{Path.Combine(Service, "BelviZo.exe")}""") With {.UseShellExecute = False}
             Info.EnvironmentVariables("TASKSCHEDULER_DIR") = Path.Combine(Folder, "tasks")
@@ -57,25 +65,45 @@ Namespace P008
         Public Sub RestartsTheAssistantThroughATaskOnlyWhenSignedLikeTheService()
             Dim Refusals As Func(Of Integer) = Function() If(EventLog.Exists("OBVOTIX"), New EventLog("OBVOTIX").Entries.Cast(Of EventLogEntry)().Count(
                 Function(Entry) Entry.Message.StartsWith("Failed to restart OBVOTIXNotificationArea.exe")), 0)
-            ' Unsigned, and signed by another certificate: not started.
+            ' Unsigned, signed by another certificate, and signed like the service with its signature
+            ' altered: not started.
             Dim Before As Integer = Refusals()
             RunService({"BelviZo.exe:key"}, Function() Refusals() > Before)
             Assert.True(Refusals() > Before)
             Before = Refusals()
             RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:other"}, Function() Refusals() > Before)
             Assert.True(Refusals() > Before)
+            Before = Refusals()
+            RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:key:altered"}, Function() Refusals() > Before)
+            Assert.True(Refusals() > Before)
             Assert.Empty(Assistants())
 
             Dim Runtimes As String() = {}
             Dim FirstSeen As Date = Date.MaxValue
-            RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:key"}, Function()
-                                                                                    Runtimes = Assistants().Select(Function(P) P.MainModule.FileName).ToArray()
-                                                                                    If Runtimes.Any() AndAlso FirstSeen = Date.MaxValue Then FirstSeen = Now
-                                                                                    Return Now.AddSeconds(-8) > FirstSeen
-                                                                                End Function)
+            ' The task as registered, read whenever its file is written (the service deletes it once
+            ' the program has started).
+            Dim Registered As XElement = Nothing
+            Using Watcher As New FileSystemWatcher(Directory.CreateDirectory(Path.Combine(Folder, "tasks", "GAL")).FullName, "*.xml")
+                AddHandler Watcher.Changed, Sub(Sender, Change)
+                                                Try
+                                                    Registered = XElement.Load(Change.FullPath)
+                                                Catch ex As Exception
+                                                End Try
+                                            End Sub
+                Watcher.EnableRaisingEvents = True
+                RunService({"BelviZo.exe:key", "OBVOTIXNotificationArea.exe:key"}, Function()
+                                                                                        Runtimes = Assistants().Select(Function(P) P.MainModule.FileName).ToArray()
+                                                                                        If Runtimes.Any() AndAlso FirstSeen = Date.MaxValue Then FirstSeen = Now
+                                                                                        Return Now.AddSeconds(-8) > FirstSeen
+                                                                                    End Function)
+            End Using
             ' Started once (the next check, 5 s on, finds it running), by the task stand-in, through
-            ' the runtime that the stand-in names after the program.
+            ' the runtime that the stand-in names after the program; registered for the logged-in
+            ' user with an interactive token at the highest run level.
             Assert.StartsWith(Path.Combine(Folder, "tasks"), Runtimes.Single())
+            Assert.Equal($"{Environment.UserDomainName}\{Environment.UserName}", Registered.Element("UserId").Value)
+            Assert.Equal("TASK_LOGON_INTERACTIVE_TOKEN", Registered.Element("LogonType").Value)
+            Assert.Equal("TASK_RUNLEVEL_HIGHEST", Registered.Element("RunLevel").Value)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -82,11 +82,20 @@ Namespace P008
         End Function
 
         <Fact>
-        Public Sub GetStatusIsAnsweredOverThePipe()
-            Using Client As New PipeClient("-command GETSTATUS")
-                ' Mono has no ServiceController for the service's own status: the code's error path answers.
-                Assert.Equal("<Response success=""false""><Error>Internal error: The method or operation is not implemented.</Error></Response>", Client.WaitFor("<Response"))
-            End Using
+        Public Sub GetStatusOfAServiceTheServiceManagerDoesNotKnowGetsTheErrorAnswer()
+            Dim SavedPath As String = Environment.GetEnvironmentVariable("PATH")
+            Dim Services As String = Path.Combine(Path.GetTempPath(), $"services-{Guid.NewGuid():N}")
+            Environment.SetEnvironmentVariable("PATH", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "ServiceManager")) & Path.PathSeparator & SavedPath)
+            Environment.SetEnvironmentVariable("SC_SERVICES", Services)
+            Try
+                Using Client As New PipeClient("-command GETSTATUS")
+                    Assert.Equal("<Response success=""false""><Error>Internal error: [SC] query FAILED 1060: The specified service does not exist as an installed service.</Error></Response>", Client.WaitFor("<Response"))
+                End Using
+            Finally
+                Environment.SetEnvironmentVariable("PATH", SavedPath)
+                Environment.SetEnvironmentVariable("SC_SERVICES", Nothing)
+                If Directory.Exists(Services) Then Directory.Delete(Services, True)
+            End Try
         End Sub
 
         <Fact>

@@ -40,11 +40,16 @@ Namespace P009
         End Function
 
         <Fact>
-        Public Sub InstallRemovesTheEarlierServiceAndRegistersItWithItsEventSource()
+        Public Sub InstallRemovesTheEarlierServiceRegistersItWithItsEventSourceAndStartsIt()
             Assert.Equal(0, Run(Path.Combine(Stubs, "ServiceManager", "sc.exe"), "create BelviZo binPath= /earlier/BelviZo.exe"))
             Assert.Equal(0, RunWrapper("/i"))
             Assert.Equal(ServiceExe, File.ReadAllText(Path.Combine(Services, "BelviZo")).Trim())
             Assert.True(Directory.Exists(Path.Combine(WorkDir, "eventlog", "OBVOTIX", "BelviZo")))
+            ' Started by the installer: the running service tells its state, from the service manager, over its pipe.
+            Using Client As New P008.PipeClient("-command GETSTATUS")
+                Assert.Matches("^<Response success=""true""><Data><Status><Result>Running</Result><IsAPIRunning>(Running|Unreacheable)</IsAPIRunning><Version",
+                               Client.WaitFor("<Response"))
+            End Using
         End Sub
 
         <Fact>
@@ -57,11 +62,14 @@ Namespace P009
                 Assert.True(Assistant.HasExited)
             End Using
             Assert.Empty(Directory.GetFiles(Tasks))
+            ' Neither the service's registration nor the lock file of the service it started is left:
+            ' sc.exe removes that file once the service has stopped.
             Assert.Empty(Directory.GetFiles(Services))
             Assert.False(Directory.Exists(Path.Combine(WorkDir, "eventlog", "OBVOTIX", "BelviZo")))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            Run(Path.Combine(Stubs, "ServiceManager", "sc.exe"), "stop BelviZo")
             Directory.Delete(WorkDir, True)
         End Sub
 

@@ -3,8 +3,6 @@ Imports System.Security.Cryptography.X509Certificates
 Namespace CodeSigning
 
     Public Class SignatureVerificationResult
-        Public Property IsSigned As Boolean
-        Public Property SignerSubject As String
         ''' <summary>
         ''' Signed by the same certificate as this service's own file.
         ''' </summary>
@@ -22,8 +20,6 @@ Namespace CodeSigning
             Dim Result As New SignatureVerificationResult
             Dim Signer As X509Certificate = SignerOf(FilePath)
             If Signer Is Nothing Then Return Result
-            Result.IsSigned = True
-            Result.SignerSubject = Signer.Subject
             Dim OwnSigner As X509Certificate = SignerOf(GetType(SignatureVerifier).Assembly.Location)
             Result.IsTrustedGalFile = OwnSigner IsNot Nothing AndAlso OwnSigner.GetCertHashString() = Signer.GetCertHashString()
             Return Result
@@ -31,10 +27,10 @@ Namespace CodeSigning
 
         Private Shared Function SignerOf(FilePath As String) As X509Certificate
             Try
-                ' The signature must hold for the file as it is: Mono's Authenticode reader checks the
-                ' file's hash and the signature (Reason 0; 6 when only the root is not trusted here).
+                ' The signature must hold in full for the file as it is: Mono's Authenticode reader
+                ' checks the file's hash, the signature and its chain to a trusted root (Reason 0).
                 Dim Reader As New Mono.Security.Authenticode.AuthenticodeDeformatter(FilePath)
-                If Reader.Reason <> 0 AndAlso Reader.Reason <> 6 Then Return Nothing
+                If Reader.Reason <> 0 Then Return Nothing
                 Return X509Certificate.CreateFromSignedFile(FilePath)
             Catch ex As Exception
                 Return Nothing

@@ -29,7 +29,18 @@ Public Class GalWindowsTask
     End Sub
 
     Public Sub RegisterGALTask(UserId As String)
-        RegisteredTask = TaskService.GetGALTaskFolder().RegisterExecTask(TaskName, ExecPath, ExecWorkingDirectory, ExecArguments, UserId)
+        Dim Scheduler As TaskScheduler.TaskSchedulerClass = TaskService.ConnectScheduler()
+        Dim Definition As TaskScheduler.ITaskDefinition = Scheduler.NewTask(0)
+        Definition.RegistrationInfo.Description = Description
+        Definition.Principal.UserId = UserId
+        Definition.Principal.LogonType = CType(LogonType, TaskScheduler._TASK_LOGON_TYPE)
+        Definition.Principal.RunLevel = CType(TaskPrivilegeLevel, TaskScheduler._TASK_RUNLEVEL)
+        Dim Action As TaskScheduler.IExecAction = CType(Definition.Actions.Create(TaskScheduler._TASK_ACTION_TYPE.TASK_ACTION_EXEC), TaskScheduler.IExecAction)
+        Action.Path = ExecPath
+        Action.WorkingDirectory = ExecWorkingDirectory
+        Action.Arguments = ExecArguments
+        RegisteredTask = Scheduler.GetFolder(TaskService.GALTaskFolderPath).RegisterTaskDefinition(TaskName, Definition, TaskScheduler._TASK_CREATION.TASK_CREATE_OR_UPDATE,
+                                                                                                   UserId, Nothing, Definition.Principal.LogonType, Nothing)
     End Sub
 
     Public Sub Run(Params As Object)

@@ -31,8 +31,17 @@ Public NotInheritable Class TaskService
     Private Sub New()
     End Sub
 
+    ''' <summary>
+    ''' A scheduler connected to this machine's Task Scheduler.
+    ''' </summary>
+    Public Shared Function ConnectScheduler() As TaskScheduler.TaskSchedulerClass
+        Dim Scheduler As New TaskScheduler.TaskSchedulerClass
+        Scheduler.Connect()
+        Return Scheduler
+    End Function
+
     Public Shared Function GetGALTaskFolder() As TaskScheduler.ITaskFolder
-        Return New TaskScheduler.TaskSchedulerClass().GetFolder(GALTaskFolderPath)
+        Return ConnectScheduler().GetFolder(GALTaskFolderPath)
     End Function
 
     Public Shared Function IsGALTaskRegistered(TaskName As String) As Boolean
