@@ -152,10 +152,7 @@ Namespace P006
                 InProcess.Invoke("OnStop")
                 Server.WaitForPosted(Mark, "UpdateServiceHealthReport", "ServiceStatus=BelviZo is NOT RUNNING")
             Finally
-                ' Mono's unload can wait for ever on a service thread blocked in a native call.
-                Dim Unloading As New Thread(Sub() AppDomain.Unload(Domain)) With {.IsBackground = True}
-                Unloading.Start()
-                Unloading.Join(30000)
+                InProcessService.Unload(Domain)
                 If Not Server.IsRunning Then Server.StartServer()
             End Try
         End Sub
@@ -184,6 +181,16 @@ Namespace P006
             Dim Timer As Timers.Timer = CType(Service.GetType().GetProperty(Name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Service), Timers.Timer)
             Return Timer IsNot Nothing AndAlso Timer.Enabled
         End Function
+
+        ''' <summary>
+        ''' Unloads the service's domain, waiting 30 s at most: Mono's unload can wait for ever on a
+        ''' service thread blocked in a native call.
+        ''' </summary>
+        Public Shared Sub Unload(Domain As AppDomain)
+            Dim Unloading As New Thread(Sub() AppDomain.Unload(Domain)) With {.IsBackground = True}
+            Unloading.Start()
+            Unloading.Join(30000)
+        End Sub
 
         Public ReadOnly Property GalPcDns As String
             Get

@@ -201,10 +201,7 @@ Namespace P007
                 Assert.Single(Reports(Expiring), Function(Line) Line.Contains("Starting "))
                 InProcess.Invoke("OnStop")
             Finally
-                ' Mono's unload can wait for ever on a service thread blocked in a native call.
-                Dim Unloading As New Threading.Thread(Sub() AppDomain.Unload(Domain)) With {.IsBackground = True}
-                Unloading.Start()
-                Unloading.Join(30000)
+                P006.InProcessService.Unload(Domain)
             End Try
         End Sub
 
