@@ -176,7 +176,7 @@ Public Class GalProgramInstallService
 
                 If attempts > 1 Then
 
-                    SendProgress(OperationStatus.Pending, $"{Me.OperationType} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.", Now, 5, GalProgramOption, ProgressStatus.Scheduling, InstallVersion, "{Operation} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.")
+                    SendProgress(OperationStatus.Pending, $"{Me.OperationType} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.", Now, 5, GalProgramOption, ProgressStatus.Scheduling, InstallVersion, $"{Me.OperationType} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.")
                 End If
                 SendProgress(OperationStatus.Pending, $"{Me.OperationType} is pending.", Now, 5, GalProgramOption, ProgressStatus.Scheduling, InstallVersion, $"{Me.OperationType} is pending.")
 
@@ -227,7 +227,7 @@ Public Class GalProgramInstallService
 
                         SendProgress(OperationStatus.InProgress, $"File {Filename} downloaded successfully.", Now, 32, GalProgramOption, ProgressStatus.Processing, InstallVersion, $"File {Filename} downloaded successfully.")
 
-                        If GalProgramUtilities.AreVersionsSame(GalProgramUtilities.GetVersionFromFilename(GalProgram), GalProgramUtilities.GetInstalledGalProgramVersion(GalProgram)) Then
+                        If GalProgramUtilities.AreVersionsSame(GalProgramUtilities.GetVersionFromFilename(Filename), GalProgramUtilities.GetInstalledGalProgramVersion(GalProgram)) Then
 
                             If AllowSameVersionReinstall = False Then
                                 Throw New Exception($"Based on the configuration save version reinstall is not permitted.")
@@ -238,7 +238,7 @@ Public Class GalProgramInstallService
 
                         SendProgress(OperationStatus.InProgress, $"Performing MD5 security check on {Filename}.", Now, 40, GalProgramOption, ProgressStatus.Processing, InstallVersion, "Security check.")
 
-                        If GalProgramUtilities.CheckMD5(FilenameMD5, Path.Combine(GetDownloadDirectory, Filename)) And VerifyChecksumBeforeInstall Then
+                        If Not VerifyChecksumBeforeInstall OrElse GalProgramUtilities.CheckMD5(FilenameMD5, Path.Combine(GetDownloadDirectory, Filename)) Then
 
                             SendProgress(OperationStatus.InProgress, "MD5 is correct.", Now, 42, GalProgramOption, ProgressStatus.Processing, InstallVersion, "Security check - success.")
 
@@ -363,6 +363,10 @@ Public Class GalProgramInstallService
                     Throw New Exception($"Filename for the update is missing.")
                 End If
 
+            Catch ex As OperationCanceledException
+                ' Cancelled: OnRunWorkerCompleted reports it, and no further attempt is made.
+                e.Cancel = True
+                Exit While
             Catch ex As Exception
                 Try
                     OBVOTIXEventLog.WriteEntry(ex.Message)
@@ -622,7 +626,7 @@ Public Class GalProgramInstallService
 
         If exeRunsuccess Then
 
-            SendProgress(OperationStatus.InProgress, $"Run {Filename} - success.", Now, 75, GalProgramOption, ProgressStatus.Cancelled, InstallVersion, "Executing update.")
+            SendProgress(OperationStatus.InProgress, $"Run {Filename} - success.", Now, 75, GalProgramOption, ProgressStatus.Running, InstallVersion, "Executing update.")
 
             UpdateSuccess = exeRunsuccess
         Else
