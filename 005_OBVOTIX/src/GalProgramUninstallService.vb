@@ -267,10 +267,15 @@ Public Class GalProgramUninstallService
 
             End If
 
+        Catch ex As OperationCanceledException
+
+            ' The cancellation from HandleCancellation: OnRunWorkerCompleted reports Cancelled.
+            e.Cancel = True
+
         Catch ex As Exception
 
-            ' Every failure, including the cancellation exception from HandleCancellation,
-            ' ends here. It is reported as Failed and not rethrown, so e.Result stays unset.
+            ' Every other failure ends here. It is reported as Failed and not rethrown, so
+            ' e.Result stays unset.
             SendProgress(GalProgramService.OperationStatus.Failed, $"Failed uninstall. {ex.Message}", Date.Now, 100)
 
         End Try
@@ -341,8 +346,8 @@ Public Class GalProgramUninstallService
 
         SendProgress(GalProgramService.OperationStatus.Cancelled, $"Uninstall for {GalProgramToUninstall} has been cancelled.", Date.Now, 100)
 
-        ' Leaves OnDoWork at once. Its Catch then logs a further Failed entry after this
-        ' Cancelled one.
+        ' Leaves OnDoWork at once. Its Catch sets e.Cancel, so OnRunWorkerCompleted reports
+        ' Cancelled as well.
         Throw New OperationCanceledException("Uninstall process was cancelled.")
 
     End Sub
