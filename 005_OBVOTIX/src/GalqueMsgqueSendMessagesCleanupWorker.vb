@@ -16,6 +16,7 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 	Public Property PollInterval As Integer = 10000
 	Private HttpClient As New HttpClient()
 	Private CancellationTokenSource As System.Threading.CancellationTokenSource
+	Private ContinuousMessageSender As String
 	Public Property DeletionCutoffDate As Date
 
 	Public Shadows ReadOnly Property WorkerReportsProgress As Boolean
@@ -37,10 +38,11 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 
 	''' <summary>
 	''' A new token source is made on each start, so a stopped loop can be started again; calls
-	''' while busy are ignored.
+	''' while busy are ignored. MessageSender names whose read messages are deleted.
 	''' </summary>
-	Public Sub StartContinuousMode()
+	Public Sub StartContinuousMode(MessageSender As String)
 		If Not IsBusy Then
+			ContinuousMessageSender = MessageSender
 			CancellationTokenSource = New System.Threading.CancellationTokenSource()
 			RunWorkerAsync()
 		End If
@@ -63,7 +65,7 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 		Return Messages.Where(Function(m) m.MessageCreationTime < DeletionCutoffDate).ToList()
 	End Function
 
-	Protected Overrides Async Sub OnDoWork(e As DoWorkEventArgs)
+	Protected Overrides Sub OnDoWork(e As DoWorkEventArgs)
 		Dim Messages As New List(Of Galque.Message)
 
 		MyBase.OnDoWork(e)
@@ -99,21 +101,21 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 
 				' The success flag is ignored, so a failed delete does not stop the remaining
 				' ones.
-				Await DeleteMessageAsync(message.MessageID)
+				DeleteMessageAsync(message.MessageID).Wait()
 			Next
 		Else
-			If Not TypeOf e.Argument Is String Then Throw New ArgumentException("For continuous mode provide message sender as a string argument.")
+			If ContinuousMessageSender Is Nothing Then Throw New ArgumentException("For continuous mode provide message sender as a string argument.")
 
 			While Not CancellationTokenSource.Token.IsCancellationRequested
 				' Fetch read messages
-				Dim Response = Await FetchReadMessagesToDeleteAsync(e.Argument)
+				Dim Response = FetchReadMessagesToDeleteAsync(ContinuousMessageSender).Result
 
 				' Delete messages based on the criteria
 				For Each message In Response
 					' Leaving the While here also skips the sleep.
 					If CancellationTokenSource.Token.IsCancellationRequested Then Exit While
 
-					Await DeleteMessageAsync(message.MessageID)
+					DeleteMessageAsync(message.MessageID).Wait()
 				Next
 
 				Thread.Sleep(PollInterval)
