@@ -72,7 +72,8 @@ Public Class UpdateAcknowledgementSynchronizer
 
     Public Shared ReadOnly Property Instance() As UpdateAcknowledgementSynchronizer
         Get
-            ' Loaded from the file once per process; later reads use this cached copy.
+            ' Loaded from the file on first use. RequestUserAcknowledgement and
+            ' CleanupExpiredProcesses load it again, so state saved by other processes is seen.
             SyncLock SyncLockObject
                 If PropertyVarInstance Is Nothing Then
                     PropertyVarInstance = LoadOrCreateInstance()
@@ -125,6 +126,7 @@ Public Class UpdateAcknowledgementSynchronizer
 
     Public Shared Function RequestUserAcknowledgement(processId As String, operation As String, galProgram As String, version As String) As Boolean
         SyncLock SyncLockObject
+            PropertyVarInstance = LoadOrCreateInstance()
             With Instance
                 ' SyncLock is re-entrant on the same thread, so the nested lock taken inside
                 ' IsAcknowledgementRequired does not block.
@@ -132,8 +134,10 @@ Public Class UpdateAcknowledgementSynchronizer
                     Return .LastUserResponse
                 End If
 
-                ' Check another process is already handling acknowledgement
-                If .IsAcknowledgementInProgress Then
+                ' Wait when another process is already handling acknowledgement. A flag with no
+                ' answer ever recorded may be left by a process killed while asking, which
+                ' cleanup never clears, so this process asks instead.
+                If .IsAcknowledgementInProgress AndAlso .LastAcknowledgementTime.HasValue Then
                     Return WaitForAcknowledgementResponse(processId)
                 End If
 
@@ -187,7 +191,8 @@ Public Class UpdateAcknowledgementSynchronizer
                 ' returns the default False.
                 syncUpdate = LoadOrCreateInstance()
                 If Not syncUpdate.IsAcknowledgementInProgress Then
-                    ' Response arrived
+                    ' Response arrived; keep it as this process's state too
+                    PropertyVarInstance = syncUpdate
                     Return syncUpdate.LastUserResponse
                 End If
             End SyncLock
@@ -256,6 +261,7 @@ Public Class UpdateAcknowledgementSynchronizer
     ''' </summary>
     Public Shared Sub CleanupExpiredProcesses()
         SyncLock SyncLockObject
+            PropertyVarInstance = LoadOrCreateInstance()
             With Instance
                 If .LastAcknowledgementTime.HasValue Then
                     Dim timeSinceLastAck As TimeSpan = Now - .LastAcknowledgementTime.Value
