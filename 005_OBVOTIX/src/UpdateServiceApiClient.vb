@@ -72,10 +72,10 @@ Public Class UpdateServiceApiClient
                                                     .MessageRecipient = MessageNode.SelectSingleNode("MSGRCP").InnerText.Trim(),
                                                     .MessageSender = MessageNode.SelectSingleNode("MSGSND")?.InnerText.Trim()
                                                 }
-                                                ' Add message to queue
-                                                messages.Add(NotificationMessage)
                                                 ' Parse message text into components
                                                 NotificationMessage.ParseMessageText(MessageNode.SelectSingleNode("MSGTXT").InnerText.Trim())
+                                                ' Add message to queue only once it parsed
+                                                messages.Add(NotificationMessage)
                                                 messageParsedSuccessfully = True
                                             Case MessageTypes.Update
 
@@ -86,10 +86,10 @@ Public Class UpdateServiceApiClient
                                                     .MessageRecipient = MessageNode.SelectSingleNode("MSGRCP").InnerText.Trim(),
                                                     .MessageSender = MessageNode.SelectSingleNode("MSGSND")?.InnerText.Trim()
                                                 }
-                                                ' Add message to queue
-                                                messages.Add(UpdateMessage)
                                                 ' Parse message text into components
                                                 UpdateMessage.ParseMessageText(MessageNode.SelectSingleNode("MSGTXT").InnerText.Trim())
+                                                ' Add message to queue only once it parsed
+                                                messages.Add(UpdateMessage)
 
                                                 messageParsedSuccessfully = True
                                             Case Else
@@ -101,10 +101,10 @@ Public Class UpdateServiceApiClient
                                                     .MessageRecipient = MessageNode.SelectSingleNode("MSGRCP").InnerText.Trim(),
                                                     .MessageSender = MessageNode.SelectSingleNode("MSGSND")?.InnerText.Trim()
                                                 }
-                                                ' Add message to queue
-                                                messages.Add(Message)
                                                 ' Parse message text into components
                                                 Message.ParseMessageText(MessageNode.SelectSingleNode("MSGTXT").InnerText.Trim())
+                                                ' Add message to queue only once it parsed
+                                                messages.Add(Message)
                                                 messageParsedSuccessfully = True
                                         End Select
                                         If messageParsedSuccessfully Then
@@ -279,8 +279,9 @@ Public Class UpdateServiceApiClient
                         End If
                     End Using
 
-                    ' Save the bytes to the specified path in the startup folder
-                    If totalBytesRead > 0 Then
+                    ' Save the bytes to the specified path in the startup folder; fewer bytes than
+                    ' the announced length fail this attempt
+                    If totalBytesRead > 0 AndAlso (DownloadTotalBytes = 0 OrElse totalBytesRead = DownloadTotalBytes) Then
                         File.WriteAllBytes(targetFilePath, fileBytes.ToArray())
                         DownloadIsSuccess = File.Exists(targetFilePath)
                     End If
