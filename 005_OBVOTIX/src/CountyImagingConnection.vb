@@ -80,7 +80,8 @@ Public Class CountyImagingConnection
         If Not IsImagingConnected Then Return False
         Try
             ' With fForce True, the connection is closed even while files on it are open.
-            Return WNetCancelConnection2(NASNetworkPath, CONNECT_UPDATE_PROFILE, True) = NO_ERROR
+            If WNetCancelConnection2(NASNetworkPath, CONNECT_UPDATE_PROFILE, True) = NO_ERROR Then IsImagingConnected = False
+            Return Not IsImagingConnected
         Catch ex As Exception
             Return False
         End Try

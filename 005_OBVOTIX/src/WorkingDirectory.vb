@@ -111,6 +111,7 @@ Public Class WorkingDirectory
             ' Save the XmlDocument to the file
             doc.Save(filePath)
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
