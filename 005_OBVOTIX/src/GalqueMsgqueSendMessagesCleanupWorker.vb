@@ -104,7 +104,7 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 				DeleteMessageAsync(message.MessageID).Wait()
 			Next
 		Else
-			If ContinuousMessageSender Is Nothing Then Throw New ArgumentException("For continuous mode provide message sender as a string argument.")
+			If ContinuousMessageSender Is Nothing Then Throw New ArgumentException("For continuous mode provide the message sender.")
 
 			While Not CancellationTokenSource.Token.IsCancellationRequested
 				' Fetch read messages
