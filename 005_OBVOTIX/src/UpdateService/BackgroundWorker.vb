@@ -173,10 +173,12 @@ Namespace UpdateService
                 Else
                     Throw New Exception("Version and Gal Program to uninstall are missing.")
                 End If
+            Catch ex As OperationCanceledException
+                ' Thrown by HandleCancellation: the run completes as cancelled.
+                e.Cancel = True
             Catch ex As Exception
-                ' Every exception above, including the OperationCanceledException from
-                ' HandleCancellation, is caught here and reported as Failed at 100 percent. None
-                ' reaches e.Error, and e.Cancel is never set.
+                ' Every other exception above is caught here and reported as Failed at 100 percent.
+                ' None reaches e.Error.
                 SendProgress(OperationStatus.Failed, $"Failed uninstall. {ex.Message}", Now, 100)
             End Try
         End Sub
@@ -231,8 +233,7 @@ Namespace UpdateService
         End Function
 
         ''' <summary>
-        ''' Reports Cancelled and then throws. OnDoWork catches that, so a Failed report follows the
-        ''' Cancelled one.
+        ''' Reports Cancelled and then throws. OnDoWork catches that and marks the run cancelled.
         ''' </summary>
         Private Sub HandleCancellation()
             ' Clean up resources if necessary

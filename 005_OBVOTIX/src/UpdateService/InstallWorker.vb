@@ -144,6 +144,7 @@ Public Class InstallWorker
 
                 ' Check if the operation requires user permission
                 If Not AskUserForPermissionToRunOperation(OperationType) Then
+                    RetryCount = MaxRetries
                     Throw New Exception($"User denied {OperationType}.")
                 End If
 
@@ -164,7 +165,7 @@ Public Class InstallWorker
 
                 'Show progress that we are about to start the update specifically if this is attempt #2.
                 If RetryCount > 1 Then
-                    SendProgress(OperationStatus.Pending, $"{OperationType} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.", Now, 5, PropertyVarGalProgramOption, "Running", InstallVersion, $"{{Operation}} process begins {{ExecuteDate:MM/dd/yyyy HHmm}}. ATTEMPT #2.")
+                    SendProgress(OperationStatus.Pending, $"{OperationType} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.", Now, 5, PropertyVarGalProgramOption, "Running", InstallVersion, $"{OperationType} process begins {ExecuteDate:MM/dd/yyyy HHmm}. ATTEMPT #2.")
                 End If
 
                 SendProgress(OperationStatus.Pending, $"{OperationType} is pending.", Now, 5, PropertyVarGalProgramOption, "Running", InstallVersion, $"{OperationType} is pending.")
@@ -340,6 +341,10 @@ Public Class InstallWorker
                     Throw New Exception("Filename for the update is missing.")
                 End If
                 Continue While
+            Catch ex As OperationCanceledException
+                ' Thrown by HandleCancellation: no retry, the run completes as cancelled.
+                e.Cancel = True
+                Exit While
             Catch ex As Exception
                 Try
                     OBVOTIXEventLog.WriteEntry(ex.Message)
