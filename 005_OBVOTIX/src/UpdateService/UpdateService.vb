@@ -33,13 +33,13 @@ Namespace UpdateService
 
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
         Private Structure ServiceStatus
-            Public dwServiceType As Long
+            Public dwServiceType As Integer
             Public dwCurrentState As ServiceState
-            Public dwControlsAccepted As Long
-            Public dwWin32ExitCode As Long
-            Public dwServiceSpecificExitCode As Long
-            Public dwCheckPoint As Long
-            Public dwWaitHint As Long
+            Public dwControlsAccepted As Integer
+            Public dwWin32ExitCode As Integer
+            Public dwServiceSpecificExitCode As Integer
+            Public dwCheckPoint As Integer
+            Public dwWaitHint As Integer
         End Structure
 
         <System.Runtime.InteropServices.DllImport("advapi32.dll", EntryPoint:="SetServiceStatus", CharSet:=System.Runtime.InteropServices.CharSet.Auto, SetLastError:=True)>
@@ -87,7 +87,7 @@ Namespace UpdateService
 
 #Region "Galque - GAL Message Queue Service Variables"
 
-        Private GalInstallWorkers As Dictionary(Of String, InstallWorker)
+        Private GalInstallWorkers As ConcurrentDictionary(Of String, InstallWorker)
         Private GalUninstallWorkers As Dictionary(Of String, UninstallWorker)
 
 #End Region
@@ -119,9 +119,12 @@ Namespace UpdateService
             End Get
         End Property
 
+        Private PropertyVarClientID As String
+
         Private ReadOnly Property ClientID As String
             Get
-                Return GetMachineUniqueIdentifier()
+                If String.IsNullOrEmpty(PropertyVarClientID) Then PropertyVarClientID = GetMachineUniqueIdentifier()
+                Return PropertyVarClientID
             End Get
         End Property
 
@@ -622,7 +625,7 @@ Namespace UpdateService
                 logging &= $"Log - GalUninstallWorkers OK" & vbCrLf
 
 
-                GalInstallWorkers = New Dictionary(Of String, InstallWorker)()
+                GalInstallWorkers = New ConcurrentDictionary(Of String, InstallWorker)()
 
                 logging &= $"Log - GalInstallWorkers OK" & vbCrLf
 
@@ -716,6 +719,7 @@ Namespace UpdateService
             Dim SelfUpdateMessage As UpdateMessage = Nothing
             Dim messagesToProcess As New List(Of Message)
             Dim proceedWithAcknowledgement As Boolean
+            Dim selfUpdateStarted As Boolean
 
             Try
                 If Not Await GalPCDomainNameProvider.IsUpdateServiceAPIAvailable() Then Return
@@ -751,7 +755,7 @@ Namespace UpdateService
                             ' Purge
                             If GalInstallWorkers.ContainsKey(GetThreadWorkerID(GalWorker.ProcessId,
                                                              GalWorker.GalProgram)) Then
-                                GalInstallWorkers.Remove(GetThreadWorkerID(GalWorker.ProcessId, GalWorker.GalProgram))
+                                GalInstallWorkers.TryRemove(GetThreadWorkerID(GalWorker.ProcessId, GalWorker.GalProgram), Nothing)
                             End If
                         End If
                     Catch ex As Exception
@@ -910,7 +914,7 @@ Namespace UpdateService
                                                 ' Added 20250120
                                                 galUpdateWorker.UpdateMustSucceed = SelfUpdateMessage.UpdateMustSucceed
 
-                                                GalInstallWorkers.Add(GetThreadWorkerID(SelfUpdateMessage.MessageID, SelfUpdateMessage.GalProgram), galUpdateWorker)
+                                                GalInstallWorkers.TryAdd(GetThreadWorkerID(SelfUpdateMessage.MessageID, SelfUpdateMessage.GalProgram), galUpdateWorker)
                                                 updateSuccessful = True
                                                 galUpdateWorker.RunWorkerAsync()
                                             End If
@@ -994,7 +998,7 @@ Namespace UpdateService
                                         galInstallWorker.ShowNotificationAfterUpdate = SelfUpdateMessage.ShowNotificationAfterUpdate
                                         galInstallWorker.RequireRebootAfterUpdate = SelfUpdateMessage.RequireRebootAfterUpdate
 
-                                        GalInstallWorkers.Add(GetThreadWorkerID(SelfUpdateMessage.MessageID, SelfUpdateMessage.GalProgram), galInstallWorker)
+                                        GalInstallWorkers.TryAdd(GetThreadWorkerID(SelfUpdateMessage.MessageID, SelfUpdateMessage.GalProgram), galInstallWorker)
                                         updateSuccessful = True
                                         galInstallWorker.RunWorkerAsync()
 
@@ -1011,7 +1015,7 @@ Namespace UpdateService
                                     End Try
                                 Case MessageTypes.HealthInfoRequest
                                     Try
-                                        Dim serviceEventLog As New EventLog(EventLogs.UpdateService)
+                                        Using serviceEventLog As New EventLog(EventLogs.UpdateService)
 
                                         For Each logEntry As System.Diagnostics.EventLogEntry In serviceEventLog.Entries
                                             If Not String.IsNullOrEmpty(logEntry.Message) Then
@@ -1022,6 +1026,7 @@ Namespace UpdateService
                                                 End If
                                             End If
                                         Next
+                                        End Using
 
                                         updateSuccessful = True
 
@@ -1051,6 +1056,7 @@ Namespace UpdateService
                                 UpdateServiceApiClient.SendProgressStatus($"Starting self update.", ClientID, GALProgramOption.UpdateService, jmKeyServiceSelfUpdate, SelfUpdateMessage.MessageID, 0)
 
                                 If RunSelfUpdate(SelfUpdateMessage) Then
+                                    selfUpdateStarted = True
                                     Exit For
                                 End If
                             End If
@@ -1064,8 +1070,8 @@ Namespace UpdateService
             Catch ex As Exception
                 Services.Diagnostics.EventLog.WriteEntry($"{ex} {ex.StackTrace}", EventLogs.UpdateService)
             Finally
-                ' *** TIMER ---------------- NOTE: tmrListenForMessages Is STOPPED and STARTED AGAIN outside Loop
-                tmrListenForMessages.Start()
+                ' *** TIMER ---------------- NOTE: tmrListenForMessages Is STOPPED and STARTED AGAIN outside Loop, unless a self-update began
+                If Not selfUpdateStarted Then tmrListenForMessages.Start()
             End Try
         End Sub
 
@@ -1197,7 +1203,7 @@ Namespace UpdateService
                             galInstallWorker.SendProgressMessagesToMsgQue = True
 
                             ' Add to running workers
-                            GalInstallWorkers.Add(GetThreadWorkerID(galInstallWorker.ProcessId, galInstallWorker.GalProgram), galInstallWorker)
+                            If Not GalInstallWorkers.TryAdd(GetThreadWorkerID(galInstallWorker.ProcessId, galInstallWorker.GalProgram), galInstallWorker) Then Continue For
 
                             ' Start the update
                             Services.Diagnostics.EventLog.WriteEntry($"MUST UPDATE LOG. Resuming update {deploymentInstructions.ProcessId} for {deploymentInstructions.GalProgram} version {deploymentInstructions.InstallVersion}", EventLogs.UpdateService)
@@ -1234,13 +1240,13 @@ Namespace UpdateService
         Private Sub tmrCheckTimers_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tmrCheckTimers.Elapsed
             Try
 
-                ' If a timer had stopped, start it.
+                ' If a timer is missing, make and start it. A stopped timer is left alone: its handler
+                ' stops it while at work and starts it again, and a self-update stops them for good.
 
                 tmrCheckTimers.Stop()
 
 
-                If tmrServiceAssistantMonitor Is Nothing OrElse
-               Not tmrServiceAssistantMonitor.Enabled Then
+                If tmrServiceAssistantMonitor Is Nothing Then
                     tmrServiceAssistantMonitor = New System.Timers.Timer()
                     tmrServiceAssistantMonitor.Interval = jmTimerServiceAssistantMonitorIntervalMs
                     tmrServiceAssistantMonitor.Start()
@@ -1248,24 +1254,21 @@ Namespace UpdateService
                 End If
 
 
-                If tmrRetrieveGalPCIpAddress Is Nothing OrElse
-               Not tmrRetrieveGalPCIpAddress.Enabled Then
+                If tmrRetrieveGalPCIpAddress Is Nothing Then
                     tmrRetrieveGalPCIpAddress = New System.Timers.Timer()
                     tmrRetrieveGalPCIpAddress.Interval = jmTimerRetrieveGalPCIpAddressIntervalMs
                     tmrRetrieveGalPCIpAddress.Start()
 
                 End If
 
-                If tmrListenForMessages Is Nothing OrElse
-               Not tmrListenForMessages.Enabled Then
+                If tmrListenForMessages Is Nothing Then
                     tmrListenForMessages = New System.Timers.Timer()
                     tmrListenForMessages.Interval = jmTimerListenForMessagesIntervalMs
                     tmrListenForMessages.Start()
 
                 End If
 
-                If tmrCheckForFailedMustUpdates Is Nothing OrElse
-                Not tmrCheckForFailedMustUpdates.Enabled Then
+                If tmrCheckForFailedMustUpdates Is Nothing Then
                     tmrCheckForFailedMustUpdates = New System.Timers.Timer()
                     tmrCheckForFailedMustUpdates.Interval = jmTimerCheckForFailedMustUpdatesIntervalMs
                     tmrCheckForFailedMustUpdates.Start()
