@@ -157,6 +157,24 @@ Namespace P006
             End Try
         End Sub
 
+        <Fact>
+        Public Sub WithoutAMachineGuidTheClientIDStaysTheSame()
+            Dim Saved As Object
+            Using Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Cryptography")
+                Saved = Key.GetValue("MachineGuid")
+                Key.DeleteValue("MachineGuid")
+            End Using
+            Try
+                Dim NewService As New Global.OBVOTIX.UpdateService.UpdateService()
+                Dim ClientID As Reflection.PropertyInfo = NewService.GetType().GetProperty("ClientID", BindingFlags.Instance Or BindingFlags.NonPublic)
+                Assert.Equal(ClientID.GetValue(NewService), ClientID.GetValue(NewService))
+            Finally
+                Using Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Cryptography")
+                    Key.SetValue("MachineGuid", Saved)
+                End Using
+            End Try
+        End Sub
+
         Public Sub Dispose() Implements IDisposable.Dispose
             If Service IsNot Nothing AndAlso Not Service.HasExited Then Service.Kill()
             Directory.Delete(ServiceDir, True)

@@ -157,13 +157,21 @@ Namespace P007
             StartService()
             Dim Install As String = Server.Queue("BelviZo", "UpdateCode", Deployment("Pretrial", "5.0.0", $"ScheduledUpdateDatetime={Now.AddSeconds(20):s}"))
             Dim Uninstall As String = Server.Queue("BelviZo", "UninstallStart", "GALPRG=Drop_Box##VERSION=4.0.0")
+            Dim Waiting As String = Server.Queue("BelviZo", "UpdateCode", Deployment("Jury", "5.0.1", $"ScheduledUpdateDatetime={Now.AddMinutes(10):s}"))
             Progress(Install, "is scheduled for")
             Progress(Uninstall, "begin in 60 seconds")
+            Progress(Waiting, "is scheduled for")
             Server.Queue("BelviZo", "Must_Stop_Install", $"UpdateID={Install}##PRG=Pretrial")
             Server.Queue("BelviZo", "Must_Stop_Install", $"UninstallID={Uninstall}##PRG=Drop_Box")
+            Server.Queue("BelviZo", "Must_Stop_Install", $"UpdateID={Waiting}##PRG=Jury")
             ' The cancelled install stops in its download, and says so as a failed download.
             Progress(Install, "Install failed.")
+            ' One cancelled while it waits for its time ends as cancelled, and is not tried again.
+            Progress(Waiting, "Update for Jury has been cancelled.", Seconds:=90)
+            Assert.DoesNotContain(Reports(Waiting), Function(Text) Text.Contains("failed"))
             Progress(Uninstall, "Uninstall for Drop_Box has been cancelled.", Seconds:=90)
+            Threading.Thread.Sleep(2000)
+            Assert.DoesNotContain(Reports(Uninstall), Function(Text) Text.Contains("Failed uninstall"))
             Assert.DoesNotContain(Reports(Install), Function(Text) Text.Contains("Running Pretrial"))
             Assert.False(Installed("Pretrial"))
             Assert.True(Installed("Drop_Box"))
@@ -211,15 +219,39 @@ Namespace P007
             StartService()
             Dim Id As String = Server.Queue("BelviZo", "ServUpdateCode", Deployment("UpdateService", "1.1.0"))
             Progress(Id, "Self-update initiated")
+            ' While its installer replaces it, the service takes no more messages.
+            Dim Later As String = Server.Queue("BelviZo", "Must_Stop_Install")
             UpdateServerFixture.WaitUntil(Function() CStr(Setting("SOFTWARE\GAL\UpdateService", "VersionString")) = "1.1.0", 30)
             Assert.Equal($"1.0.0#{Id}", Setting("SOFTWARE\GAL\OBVOTIX\UPDATESERVICE", "UPDATESERVICEINF"))
+
+            Threading.Thread.Sleep(20000)
+            Assert.Empty(Reports(Later))
 
             ' The new version's installer would start the service again; here it is started by hand.
             Process.Start("kill", $"-TERM {Service.Id}").WaitForExit()
             Assert.True(Service.WaitForExit(30000))
             StartService()
+            Server.WaitForPosted(Mark, "MessageProcessingStatus", "MessageStatus=Consumed", Later)
             Assert.Contains("Current Version:1.1.0. Previous version:1.0.0.", Progress(Id, "Self-update COMPLETED"))
             UpdateServerFixture.WaitUntil(Function() Setting("SOFTWARE\GAL\OBVOTIX\UPDATESERVICE", "UPDATESERVICEINF") Is Nothing, 10)
+        End Sub
+
+        <Fact>
+        Public Sub AnInstallerWritingMuchOutputRunsToItsEnd()
+            Dim Run As Task(Of Boolean) = Task.Run(Function() GalProgramUtilities.RunExecutable("sh", "-c ""head -c 300000 /dev/zero; head -c 300000 /dev/zero >&2"""))
+            Assert.True(Run.Wait(60000))
+            Assert.True(Run.Result)
+        End Sub
+
+        <Fact>
+        Public Sub AMustSucceedUpdateThatCannotBeEncryptedLeavesNoPlainCopy()
+            ' The tests' config has no "enc" key, so encrypting fails.
+            Dim MustUpdates As String = Directory.CreateDirectory(Path.Combine(WorkingDirectory.GetWorkingDirectory(), "xml", "mupd")).FullName
+            Dim Before As Integer = Directory.GetFiles(MustUpdates).Length
+            Dim Instructions As New DeploymentInstructionsDto(Guid.NewGuid().ToString("N")) With {.Encrypt = True, .GalProgram = "Jury"}
+            Instructions.WriteToFile()
+            Assert.False(Instructions.DataTransferFileExists)
+            Assert.Equal(Before, Directory.GetFiles(MustUpdates).Length)
         End Sub
 
         ''' <summary>Stops the service and uninstalls what the test installed, with the uninstallers it registered.</summary>

@@ -110,13 +110,19 @@ Namespace P008
 
         <Fact>
         Public Sub AcknowledgementDecidesWhetherTheInstallGoesOnAndIsKeptFifteenMinutes()
-            Dim State As UpdateAcknowledgementSynchronizer = UpdateAcknowledgementSynchronizer.Instance
-            State.LastAcknowledgementTime = Nothing
+            ' The state is the file updack_sync.xml, read afresh on each use.
+            Dim StateFile As String = Path.Combine(XmlFolder, "updack_sync.xml")
+            Dim AnswerTime = Sub(Time As Date?)
+                                 Dim State As UpdateAcknowledgementSynchronizer = UpdateAcknowledgementSynchronizer.Instance
+                                 State.LastAcknowledgementTime = Time
+                                 State.SaveState()
+                             End Sub
+            AnswerTime(Nothing)
             ' No client connected: the answer is No.
             Assert.Equal(BackgroundWorker.OperationStatus.Failed, RunInstall(Acknowledge:=True).Status)
-            Assert.Contains("<LastUserResponse>false</LastUserResponse>", File.ReadAllText(Path.Combine(XmlFolder, "updack_sync.xml")))
+            Assert.Contains("<LastUserResponse>false</LastUserResponse>", File.ReadAllText(StateFile))
 
-            State.LastAcknowledgementTime = Nothing
+            AnswerTime(Nothing)
             Using Client As New PipeClient("-ack no", Server)
                 Assert.Equal(BackgroundWorker.OperationStatus.Failed, RunInstall(Acknowledge:=True).Status)
                 Client.WaitFor("Answered No")
@@ -124,7 +130,15 @@ Namespace P008
                 Assert.Contains("Failed. User denied Install.", Client.WaitFor("<Status>Failed</Status>"))
             End Using
 
-            State.LastAcknowledgementTime = Nothing
+            ' Another process's answer, saved since, counts here too.
+            File.WriteAllText(StateFile, File.ReadAllText(StateFile).Replace("<LastUserResponse>false</LastUserResponse>", "<LastUserResponse>true</LastUserResponse>"))
+            Using Client As New PipeClient("-ack no", Server)
+                RunInstall(Acknowledge:=True)
+                Client.WaitFor("User accepted.")
+                Assert.Empty(Client.Lines.Where(Function(Line) Line.Contains("AcknowledgementRequest")))
+            End Using
+
+            AnswerTime(Nothing)
             Using Client As New PipeClient("-ack yes", Server)
                 RunInstall(Acknowledge:=True)
                 Client.WaitFor("Answered Yes")
@@ -132,13 +146,13 @@ Namespace P008
                 ' The install goes on past the acknowledgement (and stops here for want of a file).
                 Client.WaitFor("Install is pending.")
             End Using
-            Assert.Contains("<LastUserResponse>true</LastUserResponse>", File.ReadAllText(Path.Combine(XmlFolder, "updack_sync.xml")))
+            Assert.Contains("<LastUserResponse>true</LastUserResponse>", File.ReadAllText(StateFile))
 
             ' Within 15 minutes the answer stands, with nobody asked; after them, it is asked again.
             Using Client As New PipeClient("-ack no", Server)
                 RunInstall(Acknowledge:=True)
                 Client.WaitFor("User accepted.")
-                State.LastAcknowledgementTime = Now.AddMinutes(-15)
+                AnswerTime(Now.AddMinutes(-15))
                 Assert.Equal(BackgroundWorker.OperationStatus.Failed, RunInstall(Acknowledge:=True).Status)
                 Assert.Single(Client.Lines.Where(Function(Line) Line.Contains("AcknowledgementRequest")))
             End Using
@@ -156,6 +170,15 @@ Namespace P008
                 Client.WaitFor("<Status>Failed</Status>")
                 Assert.Single(Client.Lines.Where(Function(Line) Line.Contains("Type=""Notification""")))
             End Using
+            ' While another process holds the lock file, no notification is shown.
+            Dim LockFile As String = Path.Combine(XmlFolder, "notification.lock")
+            File.WriteAllText(LockFile, "Locked by another process")
+            Try
+                Assert.False(NotificationSynchronizer.ShouldShowNotification("Jury", NotificationSynchronizer.NotificationType.AfterUpdate, ProcessId))
+            Finally
+                File.Delete(LockFile)
+            End Try
+            Assert.True(NotificationSynchronizer.ShouldShowNotification("Jury", NotificationSynchronizer.NotificationType.AfterUpdate, ProcessId))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -87,15 +87,18 @@ Public Class DeploymentInstructionsDto
                 ' sits at the final name.
                 Me.XmlFileName = Guid.NewGuid().ToString("N").Substring(0, 10)
                 MyBase.WriteToFile()
-                ' Encrypts the temporary file into "<original name>.xml" in the same subfolder,
-                ' using the key read from the "enc" app setting.
-                WorkingDirectory.EncryptFile(Me.XmlFilePath, IO.Path.Combine(WorkingDirectory.GetWorkingDirectory, WorkingDirectory.CommonXmlFilesDirectory, XmlSubfolder, String.Format("{0}.xml", xmlFile)), System.Configuration.ConfigurationManager.AppSettings("enc"))
                 ' Read while the temporary name is still set, so it names the plain copy that is
-                ' deleted below.
+                ' deleted below, also when encrypting fails.
                 Dim fNam = Me.XmlFilePath
-                ' Restores the caller's name so the object again refers to the final file.
-                Me.XmlFileName = xmlFile
-                If IO.File.Exists(fNam) Then IO.File.Delete(fNam)
+                Try
+                    ' Encrypts the temporary file into "<original name>.xml" in the same subfolder,
+                    ' using the key read from the "enc" app setting.
+                    WorkingDirectory.EncryptFile(Me.XmlFilePath, IO.Path.Combine(WorkingDirectory.GetWorkingDirectory, WorkingDirectory.CommonXmlFilesDirectory, XmlSubfolder, String.Format("{0}.xml", xmlFile)), System.Configuration.ConfigurationManager.AppSettings("enc"))
+                Finally
+                    ' Restores the caller's name so the object again refers to the final file.
+                    Me.XmlFileName = xmlFile
+                    If IO.File.Exists(fNam) Then IO.File.Delete(fNam)
+                End Try
             Else
                 MyBase.WriteToFile()
             End If

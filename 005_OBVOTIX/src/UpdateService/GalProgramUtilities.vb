@@ -173,10 +173,10 @@ Public Class GalProgramUtilities
     Public Shared Function KillGalProgram(GalProgramName As String) As Boolean
         Dim process As System.Diagnostics.Process = GetRunningGalProgramAsProcess(GalProgramName)
         If process IsNot Nothing Then
-            ' Kill does not wait for the process to end, so HasExited may still be False right
-            ' after. Only the first matching process is killed. Exceptions from Kill reach the
-            ' caller.
+            ' Kill does not wait for the process to end, so it is given up to 5 seconds to end.
+            ' Only the first matching process is killed. Exceptions from Kill reach the caller.
             process.Kill()
+            process.WaitForExit(5000)
             Return process.HasExited
         Else
             Return True
@@ -200,9 +200,10 @@ Public Class GalProgramUtilities
                 Next
 
                 If Not process.HasExited Then
-                    ' CloseMainWindow only asks the process to close, and HasExited is read
-                    ' immediately afterwards. Windows found by the viewer are closed first.
+                    ' CloseMainWindow only asks the process to close, so it is given up to 5 seconds
+                    ' to end. Windows found by the viewer are closed first.
                     process.CloseMainWindow()
+                    process.WaitForExit(5000)
                 End If
                 ClosedLogicList.Add(process.HasExited)
             End If
@@ -387,7 +388,7 @@ Public Class GalProgramUtilities
 
         Try
             For Each _RegistryName As String In UninstallRegistryLocations
-                Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(_RegistryName)
+                Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(_RegistryName)
                 If key IsNot Nothing Then
                     For Each subkeyname In key.GetSubKeyNames()
                         Try
@@ -415,6 +416,7 @@ Public Class GalProgramUtilities
                     Next
                     key.Close()
                 End If
+                End Using
             Next
         Catch ex As Exception
             'do nothing
@@ -512,15 +514,18 @@ Public Class GalProgramUtilities
             .RedirectStandardError = True,
             .CreateNoWindow = True
         })
+            ' Both pipes are drained while the process runs, so a full pipe never blocks it.
+            Dim OutputRead As Task(Of String) = ExecuteInstallProcess.StandardOutput.ReadToEndAsync()
+            Dim ErrorsRead As Task(Of String) = ExecuteInstallProcess.StandardError.ReadToEndAsync()
             Dim maxWaitMinutes As Integer = 10
-            ' 10 minutes is 600,000 ms. Output and Errors are only read after exit, and only when
+            ' 10 minutes is 600,000 ms. Output and Errors are handed back after exit, and only when
             ' the caller passes a non-Nothing variable.
             If ExecuteInstallProcess.WaitForExit(maxWaitMinutes * 60 * 1000) Then
                 If Output IsNot Nothing Then
-                    Output = ExecuteInstallProcess.StandardOutput.ReadToEnd()
+                    Output = OutputRead.Result
                 End If
                 If Errors IsNot Nothing Then
-                    Errors = ExecuteInstallProcess.StandardError.ReadToEnd()
+                    Errors = ErrorsRead.Result
                 End If
 
                 If ExecuteInstallProcess.ExitCode = 0 Then

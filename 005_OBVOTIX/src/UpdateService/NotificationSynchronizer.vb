@@ -199,9 +199,10 @@ Public Class NotificationSynchronizer
         ' Loop until the lock is acquired or the timeout is reached
         Do While Now.Subtract(StartTime).TotalMilliseconds < LockTimeoutMilliseconds
             Try
-                ' An IOException here means another handle has the file open, which leads to a 100
-                ' ms sleep and a retry; any other exception ends the attempt with False.
-                LockFileStream = New FileStream(NotificationLockFilePath, FileMode.Create, FileAccess.Write, FileShare.None)
+                ' The lock is held while the lock file exists. An IOException here means another
+                ' process holds it, which leads to a 100 ms sleep and a retry; any other exception
+                ' ends the attempt with False.
+                LockFileStream = New FileStream(NotificationLockFilePath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
                 Using StreamWriter As New StreamWriter(LockFileStream)
                     StreamWriter.WriteLine(String.Format("Locked by process {0} at {1}", System.Diagnostics.Process.GetCurrentProcess().Id, Now))
                 End Using
@@ -256,15 +257,15 @@ Public Class NotificationSynchronizer
     ''' <returns>True if the notification has been shown; False otherwise.</returns>
     Private Shared Function HasNotificationBeenShown(ByVal NotificationKey As String) As Boolean
         Try
-            ' A load or parse failure returns False, so the caller treats the key as not yet shown
-            ' and may show it.
+            ' A load or parse failure returns True, so the caller suppresses the notification
+            ' instead of risking a second showing.
             Dim TrackingDoc As XDocument = XDocument.Load(NotificationTrackingFilePath)
             Dim Notification As XElement = TrackingDoc.Root.Elements("Notification").FirstOrDefault(
             Function(e) e.Attribute("key")?.Value = NotificationKey)
             Return Notification IsNot Nothing
         Catch ex As Exception
             ' Log error if necessary
-            Return False
+            Return True
         End Try
     End Function
 

@@ -43,11 +43,11 @@ Public Class NsiParser
         RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     ''' <summary>
-    ''' Takes a quoted name or a bare word, dropping a leading "-". Example: Section "-Post" gives
-    ''' Post.
+    ''' Takes a quoted name or a bare word (dots included, as in un.Main), dropping a leading "-".
+    ''' Example: Section "-Post" gives Post.
     ''' </summary>
     Private Shared ReadOnly ReSection As New Regex(
-        "^\s*Section\s+(?:""-?([^""]+)""|-?(\w+))",
+        "^\s*Section\s+(?:""-?([^""]+)""|-?([\w.]+))",
         RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     Private Shared ReadOnly ReSetOutPath As New Regex(

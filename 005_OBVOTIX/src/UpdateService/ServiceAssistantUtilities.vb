@@ -124,19 +124,19 @@ Public Class ServiceAssistantUtilities
     ''' Stops the OBVOTIX Service Assistant process if it is running by name.
     ''' Uses System.Diagnostics.Process.Kill for reliability across sessions.
     ''' </summary>
-    ''' <returns>True if the process is not running or the last termination completed within timeout; otherwise False.</returns>
+    ''' <returns>True if the process is not running or every process ended within timeout; otherwise False.</returns>
     Public Shared Function StopServiceAssistant() As Boolean
-        Dim Stopped As Boolean
+        Dim Stopped As Boolean = True
         Try
             If IsOBVOTIXNotificationAreaRunning() Then
                 For Each AssistantProcess As Process In Process.GetProcessesByName(ServiceAssistantProcessName)
                     Try
                         AssistantProcess.Kill()
-                        ' Stopped is overwritten on each pass, so the result reflects only the
-                        ' last process; a Kill that throws leaves the earlier value in place.
-                        Stopped = AssistantProcess.WaitForExit(60000)
+                        ' Every process must end; one that already ended counts as stopped.
+                        Stopped = AssistantProcess.WaitForExit(60000) AndAlso Stopped
                     Catch ex As Exception
                         ' Log exception
+                        Stopped = AssistantProcess.HasExited AndAlso Stopped
                     End Try
                 Next
             Else

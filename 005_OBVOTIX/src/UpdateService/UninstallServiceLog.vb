@@ -66,8 +66,8 @@ Public Class UninstallServiceLog
         Me.DeleteFile()
     End Sub
 
-    Public Shared Function LoadLogFromFile(ByVal FileName As String) As InstallServiceLog
-        Return XmlSerializableBase.ReadFromFile(Of InstallServiceLog)(FileName)
+    Public Shared Function LoadLogFromFile(ByVal FileName As String) As UninstallServiceLog
+        Return XmlSerializableBase.ReadFromFile(Of UninstallServiceLog)(FileName)
     End Function
 
 End Class

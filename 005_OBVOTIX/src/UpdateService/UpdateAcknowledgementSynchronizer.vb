@@ -1,7 +1,8 @@
 Namespace UpdateService
     ''' <summary>
-    ''' One shared instance per process, persisted to updack_sync.xml so that other processes see
-    ''' the last answer, its time and whether a prompt is pending. An answer counts for 15 minutes.
+    ''' One shared instance per process, persisted to updack_sync.xml and loaded again from it
+    ''' before each request and cleanup, so that every process sees the last answer, its time and
+    ''' whether a prompt is pending. An answer counts for 15 minutes.
     ''' </summary>
     Public Class UpdateAcknowledgementSynchronizer
         Inherits XmlSerializableBase
@@ -86,8 +87,11 @@ Namespace UpdateService
                                                           version As String) _
                                                           As Boolean
             Dim Instance As UpdateAcknowledgementSynchronizer
+            Dim MustWait As Boolean
 
             SyncLock SyncLockObject
+                ' Loaded again, so answers and pending prompts saved by other processes count.
+                UpdateAcknowledgementSynchronizerInstance = LoadOrCreateInstance()
                 Instance = UpdateAcknowledgementSynchronizer.Instance
 
                 ' This takes SyncLockObject again on the same thread, which SyncLock allows. It
@@ -118,10 +122,12 @@ WaitForAck:
                     GoTo ShowPrompt
 
                 ElseIf Instance.IsAcknowledgementInProgress Then
-                    Return WaitForAcknowledgementResponse(processId)
+                    MustWait = True
 
                 End If
             End SyncLock
+            ' The wait runs unlocked, so the prompting caller can store its answer.
+            If MustWait Then Return WaitForAcknowledgementResponse(processId)
 
 ' Runs without the lock, so other callers can read the state while the user decides.
 ShowPrompt:
@@ -203,6 +209,7 @@ ShowPrompt:
         ''' </summary>
         Public Shared Sub CleanupExpiredProcesses()
             SyncLock SyncLockObject
+                UpdateAcknowledgementSynchronizerInstance = LoadOrCreateInstance()
                 Dim Instance = UpdateAcknowledgementSynchronizer.Instance
 
                 If Instance.LastAcknowledgementTime.HasValue Then

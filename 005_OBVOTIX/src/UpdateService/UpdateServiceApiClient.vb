@@ -150,7 +150,7 @@ Public Class UpdateServiceApiClient
                         End If
                     End Using
 
-                    If TotalBytesRead > 0 Then
+                    If TotalBytesRead > 0 AndAlso (ContentLength = 0 OrElse TotalBytesRead = ContentLength) Then
                         System.IO.File.WriteAllBytes(TargetFilePath, FileBin.ToArray)
                         ExecutableSavedToDisk = System.IO.File.Exists(TargetFilePath)
                     End If
@@ -219,8 +219,8 @@ Public Class UpdateServiceApiClient
                                                 NotMsg.MessageCreationTime = CDate(MessageXmlNode.SelectSingleNode("MSGCTM").InnerText.Trim)
                                                 NotMsg.MessageRecipient = MessageXmlNode.SelectSingleNode("MSGRCP").InnerText.Trim
                                                 NotMsg.MessageSender = MessageXmlNode.SelectSingleNode("MSGSND")?.InnerText.Trim
-                                                LstMessages.Add(NotMsg)
                                                 NotMsg.ParseMessageText(MessageXmlNode.SelectSingleNode("MSGTXT").InnerText.Trim)
+                                                LstMessages.Add(NotMsg)
                                                 MessageAdded = True
                                             Case OBVOTIX.Galque.MessageTypes.UpdateMessage, OBVOTIX.Galque.MessageTypes.UpdateCode, OBVOTIX.Galque.MessageTypes.ServUpdateCode
                                                 UpdateMsg = New OBVOTIX.Galque.UpdateMessage With {.MessageID = MessageId}
@@ -229,8 +229,8 @@ Public Class UpdateServiceApiClient
                                                 UpdateMsg.MessageCreationTime = CDate(MessageXmlNode.SelectSingleNode("MSGCTM").InnerText.Trim)
                                                 UpdateMsg.MessageRecipient = MessageXmlNode.SelectSingleNode("MSGRCP").InnerText.Trim
                                                 UpdateMsg.MessageSender = MessageXmlNode.SelectSingleNode("MSGSND")?.InnerText.Trim
-                                                LstMessages.Add(UpdateMsg)
                                                 UpdateMsg.ParseMessageText(MessageXmlNode.SelectSingleNode("MSGTXT").InnerText.Trim)
+                                                LstMessages.Add(UpdateMsg)
                                                 MessageAdded = True
                                             Case Else
                                                 BaseMsg = New OBVOTIX.Galque.Message With {.MessageID = MessageId}
@@ -239,8 +239,8 @@ Public Class UpdateServiceApiClient
                                                 BaseMsg.MessageCreationTime = CDate(MessageXmlNode.SelectSingleNode("MSGCTM").InnerText.Trim)
                                                 BaseMsg.MessageRecipient = MessageXmlNode.SelectSingleNode("MSGRCP").InnerText.Trim
                                                 BaseMsg.MessageSender = MessageXmlNode.SelectSingleNode("MSGSND")?.InnerText.Trim
-                                                LstMessages.Add(BaseMsg)
                                                 BaseMsg.ParseMessageText(MessageXmlNode.SelectSingleNode("MSGTXT").InnerText.Trim)
+                                                LstMessages.Add(BaseMsg)
                                                 MessageAdded = True
                                         End Select
 
@@ -384,7 +384,7 @@ Public Class UpdateServiceApiClient
     Public Shared Function SendDownloadProgressStatus(MessageSender As String, TotalBytesRead As Integer, OperationProgressPercent As Integer, GalProgram As GALProgramOption, FileSizeInBytes As Long, Optional ByVal RespondToMessageId As String = "") As HttpStatusCode
         Try
             Dim Msg As New OBVOTIX.Galque.Message(GalPcDns) With {.MessageType = MessageTypes.DetailedProgressStatusMessage, .MessageSender = MessageSender, .MessageRecipient = MessageRecipients.GALAppPublisher}
-            Msg.AddMsgTxt("CompletedProgress", (TotalBytesRead / FileSizeInBytes).ToString("0.00"))
+            Msg.AddMsgTxt("CompletedProgress", If(FileSizeInBytes > 0, TotalBytesRead / FileSizeInBytes, 0).ToString("0.00"))
             Msg.AddMsgTxt("GALPRG", GalProgram)
             Msg.AddMsgTxt("Progress", OperationProgressPercent)
             Msg.MessageResponseID = RespondToMessageId

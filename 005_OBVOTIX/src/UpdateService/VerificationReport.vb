@@ -10,7 +10,7 @@ Namespace UpdateService
 
         Public Property VersionString As String
 
-        Public Property VerifiedAtUtc As Date = Now
+        Public Property VerifiedAtUtc As Date = Date.UtcNow
 
         Public Property Results As New CheckResultCollection()
 

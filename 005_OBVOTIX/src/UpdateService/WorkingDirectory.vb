@@ -52,11 +52,11 @@ Namespace UpdateService
             ' padding. A new salt per file gives a different key and IV each time, even for the
             ' same password.
             Dim salt As Byte() = GenerateRandomSalt()
+            ' Derived before the output file is made, so a missing password leaves no file.
+            Dim key As New Rfc2898DeriveBytes(p, salt, ITERATIONS)
             Using writer As New FileStream(outputFile, FileMode.Create, FileAccess.Write)
                 ' Write the salt to the output file, to be reused later when file needs to be decrypted.
                 writer.Write(salt, 0, salt.Length)
-
-                Dim key As New Rfc2898DeriveBytes(p, salt, ITERATIONS)
 
                 Using aesAlg As Aes = Aes.Create()
                     aesAlg.KeySize = 256
