@@ -364,7 +364,9 @@ Public Class GalProgramInstallService
                 End If
 
             Catch ex As OperationCanceledException
-                ' Cancelled: OnRunWorkerCompleted reports it, and no further attempt is made.
+                ' Cancelled: OnRunWorkerCompleted reports it, no further attempt is made, and the
+                ' cleanup drops its must-update file.
+                PropertyVarStatus = OperationStatus.Cancelled
                 e.Cancel = True
                 Exit While
             Catch ex As Exception

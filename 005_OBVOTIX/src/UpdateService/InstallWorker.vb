@@ -342,7 +342,9 @@ Public Class InstallWorker
                 End If
                 Continue While
             Catch ex As OperationCanceledException
-                ' Thrown by HandleCancellation: no retry, the run completes as cancelled.
+                ' Thrown by HandleCancellation: no retry, the run completes as cancelled, and the
+                ' cleanup below drops its must-update file.
+                PropertyVarStatus = OperationStatus.Cancelled
                 e.Cancel = True
                 Exit While
             Catch ex As Exception
