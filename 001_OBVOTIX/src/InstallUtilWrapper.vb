@@ -14,6 +14,8 @@ Public Class InstallUtilWrapper
 
     Public Sub New(InstallUtilArguments As String)
         MyBase.New()
+        ' Stays -1 unless the tool is found, runs and ends with 0.
+        Dim ExitCode As Integer = -1
 
         Try
             InstallUtilMainForm = New Form()
@@ -28,8 +30,9 @@ Public Class InstallUtilWrapper
                                 .UseShellExecute = False,
                                 .CreateNoWindow = True})
 
-                ' Blocks until the tool finishes; the tool's own exit code is not passed on.
+                ' Blocks until the tool finishes; a nonzero exit code of the tool is a failure.
                 InstallUtilCall.WaitForExit()
+                If InstallUtilCall.ExitCode = 0 Then ExitCode = 0
                 InstallUtilCall.Close()
                 InstallUtilCall.Dispose()
             End If
@@ -40,8 +43,8 @@ Public Class InstallUtilWrapper
         End Try
         MainForm.Close()
         ' Environment.Exit ends the process inside the constructor, so Application.Run never
-        ' starts a message loop. A missing tool still exits with 0.
-        Environment.Exit(0)
+        ' starts a message loop. A missing or failed tool exits with -1.
+        Environment.Exit(ExitCode)
     End Sub
 
 End Class

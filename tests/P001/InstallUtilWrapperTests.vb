@@ -53,10 +53,19 @@ Namespace P001
         End Sub
 
         <Fact>
-        Public Sub WithoutArgumentsOrWithoutInstallUtilNothingRunsAndExitsZero()
+        Public Sub WithoutArgumentsNothingRunsAndExitsZeroWithoutInstallUtilMinusOne()
             Assert.Equal(0, RunWrapper(""))
-            Assert.Equal(0, RunWrapper("/i missing.exe"))
+            Assert.Equal(255, RunWrapper("/i missing.exe"))
             Assert.Empty(Directory.GetFileSystemEntries(WorkDir))
+        End Sub
+
+        <Fact>
+        Public Sub InstallUtilThatFailsExitsMinusOne()
+            PlaceInstallUtil()
+            ' A file that is not an assembly: the tool ends with a nonzero code.
+            Dim NotAnAssembly As String = Path.Combine(WorkDir, "some.exe")
+            File.WriteAllText(NotAnAssembly, "")
+            Assert.Equal(255, RunWrapper($"/i ""{NotAnAssembly}"""))
         End Sub
 
         <Fact>
