@@ -36,7 +36,8 @@ Public Class frmProvideCounty
             MessageBox.Show("Please provide county name before exiting.", "Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             AlreadyAsked = True
             e.Cancel = True
-        ElseIf CountyProvided = False Then
+        ElseIf CountyProvided = False And e.CloseReason <> CloseReason.ApplicationExitCall Then
+            ' Not asked when Load exits for want of an output file: nothing could be chosen.
             Dim msgright As Integer
             msgright = MessageBox.Show("Do you wish to continue without providing a county name?", "Warning", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If msgright <> DialogResult.Yes Then

@@ -45,9 +45,6 @@ Namespace P002
             Picker = Start(Exe, "")
             WaitForWindow("Error")
             XDoTool("key Return")
-            ' Application.Exit closes the form without a county, which asks once more.
-            WaitForWindow("Warning")
-            XDoTool("key Return")
             Assert.True(Picker.WaitForExit(15000))
         End Sub
 
