@@ -9,14 +9,17 @@ Module ServiceAssistantMain
             ' Enable visual styles for better UI appearance
             System.Windows.Forms.Application.EnableVisualStyles()
             ' Must run before any window is created, or it throws InvalidOperationException.
-            ' Startup errors are swallowed below.
+            ' Startup errors are logged below.
             System.Windows.Forms.Application.SetCompatibleTextRenderingDefault(False)
 
             ' Show tray application
             System.Windows.Forms.Application.Run(New TrayServiceHost())
 
         Catch ex As System.Exception
-            ' Silently handle startup errors
+            ' Startup errors go to the event log, as the tray host's own do
+            Using Logger As New OBVOTIX.EventLog.OBVOTIXEventLogger(EventLog.ServiceLogs.OBVOTIXServiceAssistant, False)
+                Logger.WriteEntry($"{ex}")
+            End Using
         End Try
     End Sub
 

@@ -70,6 +70,8 @@ Friend Class TrayServiceHost
     End Class
     Public Sub New()
         Try
+            ' Made first: the Catch below writes to it, also for a failure in loading the ids.
+            OBVOTIXEventLog = New OBVOTIX.EventLog.OBVOTIXEventLogger(EventLog.ServiceLogs.OBVOTIXServiceAssistant, False)
             UserInteracted = False
             InstalledPrograms = New Dictionary(Of GALProgramOption, ProgramInfo)
             ProcessedAckRequestIds = New HashSet(Of String)
@@ -78,7 +80,6 @@ Friend Class TrayServiceHost
             LoadProcessedAckRequestIds()
             ProcessedNotifications = New HashSet(Of String)
             LoadProcessedNotifications()
-            OBVOTIXEventLog = New OBVOTIX.EventLog.OBVOTIXEventLogger(EventLog.ServiceLogs.OBVOTIXServiceAssistant, False)
             bckCheckProgress = New ComponentModel.BackgroundWorker
             bckCheckProgress.WorkerReportsProgress = True
             bckCheckProgress.WorkerSupportsCancellation = True

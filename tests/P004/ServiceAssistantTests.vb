@@ -28,6 +28,17 @@ Public Class ServiceAssistantTests
     End Sub
 
     <Fact>
+    Public Sub Start_AnIdFileThatCannotBeReadIsLogged()
+        If Elsewhere() Then Return
+        ' Held by another without sharing, ackids.txt cannot be read.
+        Dim IdFile As String = Path.Combine(Path.GetDirectoryName(GetType(TrayServiceHost).Assembly.Location), "ackids.txt")
+        Using Held As New FileStream(IdFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+            RunUi(Sub() Assert.NotNull(New TrayServiceHost))
+        End Using
+        Assert.Contains(LogEntries(), Function(e) e.Message.Contains("ackids.txt"))
+    End Sub
+
+    <Fact>
     Public Sub RecentEvents_ListAllOrMajorOnesNewestFirst()
         If Elsewhere() Then Return
         SendJury(Progress.ProgressStatus.Updating, 40)
