@@ -121,6 +121,21 @@ Public Class ServiceAssistantTests
     End Sub
 
     <Fact>
+    Public Sub Progress_CompletedWithoutAPercentageShowsUpToDate()
+        If Elsewhere() Then Return
+        SendJury(Progress.ProgressStatus.Preparing, 0)
+        SendJury(Progress.ProgressStatus.Updating, 40)
+        RunTray(Sub(Host)
+                    Click(Host, "View update progress")
+                    Dim Form As frmProgress = Member(Host, "ProgressForm")
+                    Using Log As New OBVOTIXEventLogger(ServiceLogs.OBVOTIXService, False)
+                        Log.WriteEntry("[PROGRESS_UPDATE] PCJIMSJury: completed Version 2.0", EventLogEntryType.Information, 12982)
+                    End Using
+                    Assert.True(PumpUntil(Function() Form.chkPCJIMSJury.Text.Contains("Up to date")), Form.chkPCJIMSJury.Text)
+                End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Progress_AnimatesTheMenuItemWhileEntriesAreUnderAMinuteOld()
         If Elsewhere() Then Return
         SendJury(Progress.ProgressStatus.Updating, 40)
