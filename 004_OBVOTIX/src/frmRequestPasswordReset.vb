@@ -64,15 +64,12 @@ Public Class frmRequestPasswordReset
     End Sub
 
     ''' <summary>
-    ''' Assigning the texts and SelectedIndex raises the change handlers. SelectedIndex 0 needs
-    ''' cboReason to hold at least one item.
+    ''' Assigning SelectedIndex raises its change handler. SelectedIndex 0 needs cboReason to hold
+    ''' at least one item.
     ''' </summary>
     Private Sub InitializeForm()
         Try
-            ' Clear any existing data
-            txtFirstName.Text = String.Empty
-            txtLastName.Text = String.Empty
-            txtEmail.Text = String.Empty
+            ' The boxes keep what PreFillUserInfo put in them before the form was shown.
 
             ' Set default selection for reason
             cboReason.SelectedIndex = 0
@@ -80,8 +77,8 @@ Public Class frmRequestPasswordReset
             ' Set focus to first name field
             txtFirstName.Focus()
 
-            ' Initially disable the send button
-            btnSendRequest.Enabled = False
+            ' The send button starts disabled unless pre-filled information passes the checks
+            UpdateFormValidation()
 
         Catch ex As Exception
             Throw New Exception($"Failed to initialize form: {ex.Message}", ex)
@@ -235,8 +232,8 @@ Public Class frmRequestPasswordReset
             ' Use EventID 24213 - Password reset requests
             If eventLogger IsNot Nothing Then
                 ' The fallback passes 24213UI directly; keep it equal to the id used here so both
-                ' paths record the same event. Failures are swallowed, so the success message
-                ' still shows.
+                ' paths record the same event. A failure goes up to the click handler's error
+                ' message, so no success is shown for a request that was not recorded.
                 eventLogger.SendEventMessage(EventIDs.PASSWORD_RESET_REQUEST, $"[PASSWORD_RESET_REQUEST] {requestDetails}")
             Else
                 ' If eventLogger is not initialized, use the static method
@@ -244,7 +241,8 @@ Public Class frmRequestPasswordReset
                                                 $"[PASSWORD_RESET_REQUEST] {requestDetails}")
             End If
         Catch ex As Exception
-            ' Don't prevent the request from being sent
+            ' The entry is the request: without it nothing was sent
+            Throw
         End Try
     End Sub
 

@@ -219,4 +219,43 @@ Public Class ServiceAssistantTests
         Assert.False(Acknowledge(Sub(f) f.SetTimeout(1)).UserAccepted)
     End Sub
 
+    <Fact>
+    Public Sub PasswordReset_KeepsPreFilledInformation()
+        If Elsewhere() Then Return
+        RunUi(Sub()
+                  Dim Form As New frmRequestPasswordReset
+                  Form.PreFillUserInfo("Ann", "Lee", "ann.lee@example.org")
+                  Form.Show()
+                  Assert.Equal("Ann Lee ann.lee@example.org True", $"{Form.txtFirstName.Text} {Form.txtLastName.Text} {Form.txtEmail.Text} {Form.btnSendRequest.Enabled}")
+              End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordReset_ARequestTheLogCannotTakeIsNoSuccess()
+        If Elsewhere() Then Return
+        ' A plain file where the event log's folder belongs: no entry can be written.
+        Dim LogFolder As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring(6)
+        File.WriteAllText(LogFolder, "")
+        RunUi(Sub()
+                  Dim Form As New frmRequestPasswordReset
+                  Form.Show()
+                  Form.txtFirstName.Text = "Ann"
+                  Form.txtLastName.Text = "Lee"
+                  Form.txtEmail.Text = "ann.lee@example.org"
+                  Dim Confirmed As Task = Answer("Confirm Password Reset Request", DialogResult.Yes)
+                  Dim Said As String = Nothing
+                  Dim Told As Task = WhenShown(Function(f) f.Text = "Error" OrElse f.Text = "Request Submitted",
+                                               Sub(f)
+                                                   Said = f.Text
+                                                   f.DialogResult = DialogResult.OK
+                                               End Sub)
+                  Form.btnSendRequest.PerformClick()
+                  Confirmed.Wait()
+                  Told.Wait()
+                  Assert.Equal("Error", Said)
+                  Assert.True(Form.Visible)
+              End Sub)
+        File.Delete(LogFolder)
+    End Sub
+
 End Class
