@@ -100,11 +100,12 @@ Public Class WorkingDirectory
                 ' Create decryption stream
                 Using cryptoStream As New System.Security.Cryptography.CryptoStream(inputStream, aes.CreateDecryptor(), System.Security.Cryptography.CryptoStreamMode.Read)
                     ' Decrypt the input file and write to the output file
-                    Using outputStream As New System.IO.FileStream(outputFile, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+                    Using outputStream As New System.IO.MemoryStream()
                         ' Reading the salt left the position at byte 32. A wrong password usually
-                        ' throws CryptographicException from the padding check, after outputFile
-                        ' has already been created.
+                        ' throws CryptographicException from the padding check, before outputFile
+                        ' is touched: it is written only once the whole file has decrypted.
                         cryptoStream.CopyTo(outputStream)
+                        System.IO.File.WriteAllBytes(outputFile, outputStream.ToArray())
                     End Using
                 End Using
             End Using
@@ -114,7 +115,7 @@ Public Class WorkingDirectory
     Public Shared Sub CreateXmlFile(XmlFilename As String, _
                                     MessageId As String)
 
-        ' Any failure is swallowed, so the caller cannot tell whether the file was written.
+        ' Any failure goes up to the caller, which then knows the file was not written.
         Try
 
             Dim root As System.Xml.XmlElement
@@ -155,7 +156,7 @@ Public Class WorkingDirectory
             xmldoc.Save(fullPath)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -258,4 +258,25 @@ Public Class ServiceAssistantTests
         File.Delete(LogFolder)
     End Sub
 
+    <Fact>
+    Public Sub Decrypt_AFileCutShortLeavesTheOutputFileAsItWas()
+        Dim Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), $"decrypt-{Guid.NewGuid():N}")).FullName
+        Dim Files As Type = GetType(TrayServiceHost).Assembly.GetType("OBVOTIX.WorkingDirectory")
+        Dim Plain As String = Path.Combine(Folder, "plain.xml"), Sealed As String = Path.Combine(Folder, "sealed.bin"), Output As String = Path.Combine(Folder, "output.xml")
+        Try
+            File.WriteAllText(Plain, "<pmsgid><msgid>42</msgid></pmsgid>")
+            Files.GetMethod("EncryptFile").Invoke(Nothing, {Plain, Sealed, "p"})
+            File.WriteAllText(Output, "kept")
+            Dim Whole As Byte() = File.ReadAllBytes(Sealed)
+            File.WriteAllBytes(Sealed, Whole.Take(Whole.Length - 1).ToArray())
+            Assert.Throws(Of Reflection.TargetInvocationException)(Function() Files.GetMethod("DecryptFile").Invoke(Nothing, {Sealed, Output, "p"}))
+            Assert.Equal("kept", File.ReadAllText(Output))
+            File.WriteAllBytes(Sealed, Whole)
+            Files.GetMethod("DecryptFile").Invoke(Nothing, {Sealed, Output, "p"})
+            Assert.Equal(File.ReadAllText(Plain), File.ReadAllText(Output))
+        Finally
+            Directory.Delete(Folder, True)
+        End Try
+    End Sub
+
 End Class
