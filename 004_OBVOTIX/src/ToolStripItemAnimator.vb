@@ -93,9 +93,11 @@ Public Class ToolStripItemAnimator
                 End If
 
                 If AnimationTask IsNot Nothing Then
-                    ' Bounded to 2000 ms; the loop checks the token only once per frame.
-                    AnimationTask.Wait(2000) ' Give it time to clean up gracefully
-                    AnimationTask.Dispose()
+                    ' Bounded to 2000 ms; the loop checks the token only once per frame. Unlike
+                    ' Wait, WaitAny does not throw for a task cancelled before it ran, and a task
+                    ' still running after the wait cannot be disposed: it is only let go.
+                    Task.WaitAny({AnimationTask}, 2000) ' Give it time to clean up gracefully
+                    If AnimationTask.IsCompleted Then AnimationTask.Dispose()
                     AnimationTask = Nothing
                 End If
 
