@@ -491,63 +491,63 @@ Public Class frmProgress
 
         Try
             Using eventLogger As New EventLog.OBVOTIXEventLogger(EventLog.ServiceLogs.ServiceLog, False)
-                Dim logEntries As EventLogEntryCollection = eventLogger.Entries
-                ' Taken once per read, so the five-minute window is measured from the start of this
-                ' poll.
-                Dim cutoffTime As DateTime = DateTime.Now
+            Dim logEntries As EventLogEntryCollection = eventLogger.Entries
+            ' Taken once per read, so the five-minute window is measured from the start of this
+            ' poll.
+            Dim cutoffTime As DateTime = DateTime.Now
 
-                ' Start from where we left off, or go back enough messages to be safe
-                If LastEventLogIndex < 0 Then
-                    ' On the first read there is no saved position, so only the newest 50 entries are
-                    ' considered. The position is the entry's record number (Index), which goes on
-                    ' rising when a full log overwrites its oldest entries and its count stays the
-                    ' same. An empty log has no entry to read here and is seeded on a later read.
-                    LastEventLogIndex = logEntries(Math.Max(0, logEntries.Count - 50)).Index ' Start with last 50 entries
-                End If
+            ' Start from where we left off, or go back enough messages to be safe
+            If LastEventLogIndex < 0 Then
+                ' On the first read there is no saved position, so only the newest 50 entries are
+                ' considered. The position is the entry's record number (Index), which goes on
+                ' rising when a full log overwrites its oldest entries and its count stays the
+                ' same. An empty log has no entry to read here and is seeded on a later read.
+                LastEventLogIndex = logEntries(Math.Max(0, logEntries.Count - 50)).Index ' Start with last 50 entries
+            End If
 
-                ' Check from last processed index to current; entry i has record number
-                ' logEntries(0).Index + i.
-                Dim startIndex As Integer = Math.Max(LastEventLogIndex - logEntries(0).Index, Math.Max(0, logEntries.Count - 100)) ' Don't go back more than 100 entries
+            ' Check from last processed index to current; entry i has record number
+            ' logEntries(0).Index + i.
+            Dim startIndex As Integer = Math.Max(LastEventLogIndex - logEntries(0).Index, Math.Max(0, logEntries.Count - 100)) ' Don't go back more than 100 entries
 
-                ' The start index is whichever is later: the last processed index or 100 entries back
-                ' from the end. For example, on the first read with 500 entries, LastEventLogIndex is
-                ' seeded to the record of entry 450, so entries 451..499 are examined. If the log then jumps to 800
-                ' entries, reading starts at 700, and entries 500..699 are never looked at.
-                For i As Integer = startIndex To logEntries.Count - 1
-                    Dim logEntry As EventLogEntry = logEntries(i)
+            ' The start index is whichever is later: the last processed index or 100 entries back
+            ' from the end. For example, on the first read with 500 entries, LastEventLogIndex is
+            ' seeded to the record of entry 450, so entries 451..499 are examined. If the log then jumps to 800
+            ' entries, reading starts at 700, and entries 500..699 are never looked at.
+            For i As Integer = startIndex To logEntries.Count - 1
+                Dim logEntry As EventLogEntry = logEntries(i)
 
-                    ' An entry is taken only if it lies strictly after the last processed entry, was
-                    ' logged within five minutes of this read, has instance id 12982 and carries the
-                    ' [PROGRESS_UPDATE] marker.
-                    If logEntry.Index > LastEventLogIndex AndAlso
-                   logEntry.TimeGenerated >= cutoffTime.AddMinutes(-5) AndAlso
-                   logEntry.InstanceId = 12982 AndAlso
-                   logEntry.Message IsNot Nothing AndAlso
-                   logEntry.Message.Contains("[PROGRESS_UPDATE]") Then
+                ' An entry is taken only if it lies strictly after the last processed entry, was
+                ' logged within five minutes of this read, has instance id 12982 and carries the
+                ' [PROGRESS_UPDATE] marker.
+                If logEntry.Index > LastEventLogIndex AndAlso
+               logEntry.TimeGenerated >= cutoffTime.AddMinutes(-5) AndAlso
+               logEntry.InstanceId = 12982 AndAlso
+               logEntry.Message IsNot Nothing AndAlso
+               logEntry.Message.Contains("[PROGRESS_UPDATE]") Then
 
-                        Dim progressMessage As EventLog.UpdateProgressEventMessage = ParseProgressMessage(logEntry.Message, logEntry.TimeGenerated)
+                    Dim progressMessage As EventLog.UpdateProgressEventMessage = ParseProgressMessage(logEntry.Message, logEntry.TimeGenerated)
 
-                        If progressMessage IsNot Nothing Then
-                            ' Create a unique ID for this message
-                            Dim messageId As String = $"{logEntry.TimeGenerated:yyyyMMddHHmmss}_{i}"
+                    If progressMessage IsNot Nothing Then
+                        ' Create a unique ID for this message
+                        Dim messageId As String = $"{logEntry.TimeGenerated:yyyyMMddHHmmss}_{i}"
 
-                            ' Ids are built from the entry time and its index and kept for the life of
-                            ' the form. An entry seen again at the same index is therefore not
-                            ' reported twice.
-                            If Not ProcessedMessageIds.Contains(messageId) Then
-                                newMessages.Add(progressMessage)
-                                ProcessedMessageIds.Add(messageId)
-                            End If
+                        ' Ids are built from the entry time and its index and kept for the life of
+                        ' the form. An entry seen again at the same index is therefore not
+                        ' reported twice.
+                        If Not ProcessedMessageIds.Contains(messageId) Then
+                            newMessages.Add(progressMessage)
+                            ProcessedMessageIds.Add(messageId)
                         End If
                     End If
-                Next
-
-                ' Update last processed index
-                If logEntries.Count > 0 Then
-                    ' The position moves to the current end of the log even when earlier entries were
-                    ' skipped by the 100-entry limit or the filters.
-                    LastEventLogIndex = logEntries(logEntries.Count - 1).Index
                 End If
+            Next
+
+            ' Update last processed index
+            If logEntries.Count > 0 Then
+                ' The position moves to the current end of the log even when earlier entries were
+                ' skipped by the 100-entry limit or the filters.
+                LastEventLogIndex = logEntries(logEntries.Count - 1).Index
+            End If
 
             End Using
 
