@@ -127,7 +127,7 @@ Class Program
 
         Dim ConfigFilePath As String = Nothing
         Dim CountiesFilePath As String = Nothing
-        Dim CountyFromConfig As String = Nothing
+        Dim CountyFromFile As String = Nothing
         Dim CountyNameFromArgs As String = Nothing
         Dim Silent As Boolean = False
         Dim ConfiguredFromFile As Boolean = False
@@ -224,27 +224,27 @@ Class Program
             If File.Exists(CountiesFilePath) Then
                 Try
                     ' The whole file is one county name, with surrounding whitespace trimmed.
-                    CountyFromConfig = File.ReadAllText(CountiesFilePath).Trim()
+                    CountyFromFile = File.ReadAllText(CountiesFilePath).Trim()
 
-                    If ValidCounties.Contains(CountyFromConfig, StringComparer.OrdinalIgnoreCase) Or CountyFromConfig = "GAL" Then
+                    If ValidCounties.Contains(CountyFromFile, StringComparer.OrdinalIgnoreCase) Or CountyFromFile = "GAL" Then
 
                         ConfigDoc.Load(ConfigFilePath)
 
-                        Dim CountyListNode As Xml.XmlNode = ConfigDoc.SelectSingleNode(String.Format("/configuration/CountyList/add[@key='{0}']", CountyFromConfig))
-                        Dim CountyDnsOneNode As Xml.XmlNode = ConfigDoc.SelectSingleNode(String.Format("/configuration/CountyList/add[@key='{0}1']", CountyFromConfig))
+                        Dim CountyListNode As Xml.XmlNode = ConfigDoc.SelectSingleNode(String.Format("/configuration/CountyList/add[@key='{0}']", CountyFromFile))
+                        Dim CountyDnsOneNode As Xml.XmlNode = ConfigDoc.SelectSingleNode(String.Format("/configuration/CountyList/add[@key='{0}1']", CountyFromFile))
 
                         Dim CountiesToCheck As New List(Of KeyValuePair(Of String, String))
                         If CountyListNode IsNot Nothing Then
                             CountyDnsName = CountyListNode.Attributes("value")?.Value
                             If Not String.IsNullOrWhiteSpace(CountyDnsName) Then
-                                CountiesToCheck.Add(New KeyValuePair(Of String, String)(CountyFromConfig, CountyDnsName))
+                                CountiesToCheck.Add(New KeyValuePair(Of String, String)(CountyFromFile, CountyDnsName))
                             End If
                         End If
 
                         If CountyDnsOneNode IsNot Nothing Then
                             CountyDnsName = CountyDnsOneNode.Attributes("value")?.Value
                             If Not String.IsNullOrWhiteSpace(CountyDnsName) Then
-                                CountiesToCheck.Add(New KeyValuePair(Of String, String)(CountyFromConfig & "1", CountyDnsName))
+                                CountiesToCheck.Add(New KeyValuePair(Of String, String)(CountyFromFile & "1", CountyDnsName))
                             End If
                         End If
 
@@ -350,7 +350,7 @@ Class Program
 
         Dim RespondingDnsValues As New ConcurrentBag(Of KeyValuePair(Of String, String))()
         Dim tasks As New List(Of Task)()
-        Dim TestGalBeforeReturning As Boolean = False
+        Dim GalResponded As Boolean = False
         Dim TestExitLock As New Object()
 
         For Each countyEntry In countiesToTest
@@ -374,7 +374,7 @@ Class Program
                                     ' probe but still count one step, so the progress bar still
                                     ' reaches its maximum. Exit Function here also releases the
                                     ' lock.
-                                    If TestGalBeforeReturning OrElse RespondingDnsValues.Count >= 2 Then
+                                    If GalResponded OrElse RespondingDnsValues.Count >= 2 Then
                                         ' Already have sufficient results -> skip this test
 
                                         UpdateProgressForm(1)
@@ -393,7 +393,7 @@ Class Program
                                     ' answered too.
                                     If CurrentEntry.Key = "GAL" Then
                                         SyncLock TestExitLock
-                                            TestGalBeforeReturning = True
+                                            GalResponded = True
                                         End SyncLock
 
                                         ' This is the source of the token passed in, so cancelling
@@ -450,7 +450,7 @@ Class Program
         ' Return the DNS values that responded successfully
         Dim RespondingCounties As List(Of KeyValuePair(Of String, String)) = New List(Of KeyValuePair(Of String, String))(RespondingDnsValues)
 
-        If TestGalBeforeReturning Then
+        If GalResponded Then
             Return RespondingCounties.Where(Function(c) c.Key = "GAL").ToList()
         Else
             ' ConcurrentBag has no defined order, so the two hosts kept are not necessarily the
