@@ -28,7 +28,7 @@ Friend Class TrayServiceHost
     Private UserInteracted As Boolean
     Private ProgressForm As frmProgress
     Private InstalledPrograms As Dictionary(Of GALProgramOption, ProgramInfo)
-    Private UpdateProgressToolStipItem As ToolStripItem
+    Private UpdateProgressToolStripItem As ToolStripItem
     Private ProgressAnimator As ToolStripItemAnimator
     ''' <summary>
     ''' Contains the history of acknowledgement request Ids that have been processed
@@ -111,8 +111,8 @@ Friend Class TrayServiceHost
             Dim separatorItem As New ToolStripSeparator()
             ContextMenu.Items.Add(separatorItem)
             ' The item is kept so the animator can recolor it while updates run.
-            UpdateProgressToolStipItem = ContextMenu.Items.Add("View update progress", Nothing, AddressOf mnuPopShowProgress)
-            ProgressAnimator = New ToolStripItemAnimator(UpdateProgressToolStipItem, Color.Green)
+            UpdateProgressToolStripItem = ContextMenu.Items.Add("View update progress", Nothing, AddressOf mnuPopShowProgress)
+            ProgressAnimator = New ToolStripItemAnimator(UpdateProgressToolStripItem, Color.Green)
             ContextMenu.Items.Add("View most recent updates", Nothing, AddressOf mnuShowRecentEvents)
             separatorItem = New ToolStripSeparator()
             ContextMenu.Items.Add(separatorItem)
