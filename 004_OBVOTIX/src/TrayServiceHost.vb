@@ -144,10 +144,10 @@ Friend Class TrayServiceHost
             Dim OBVOTIX As New ProgramInfo
             OBVOTIX.Program = GALProgramOption.OBVOTIX
             OBVOTIX.Name = OBVOTIX.Program.ToString
-            OBVOTIX.Version = IsApplicationInstalled(OBVOTIX.Program)
+            OBVOTIX.Version = GetInstalledVersion(OBVOTIX.Program)
             ' A program found on disk but with no version in the registry counts as not installed
             ' here.
-            OBVOTIX.IsInstalled = If(IsApplicationInstalled(GALProgramOption.OBVOTIX) IsNot Nothing, True, False)
+            OBVOTIX.IsInstalled = If(GetInstalledVersion(GALProgramOption.OBVOTIX) IsNot Nothing, True, False)
             OBVOTIX.IsUpdating = False
             OBVOTIX.IsUninstalling = False
             OBVOTIX.ProgressPercentage = 0
@@ -157,8 +157,8 @@ Friend Class TrayServiceHost
             Dim ServiceAssistant As New ProgramInfo
             ServiceAssistant.Program = GALProgramOption.JIMASSERVICEASSISTANT
             ServiceAssistant.Name = ServiceAssistant.Program.ToString
-            ServiceAssistant.Version = IsApplicationInstalled(ServiceAssistant.Program)
-            ServiceAssistant.IsInstalled = If(IsApplicationInstalled(GALProgramOption.JIMASSERVICEASSISTANT) IsNot Nothing, True, False)
+            ServiceAssistant.Version = GetInstalledVersion(ServiceAssistant.Program)
+            ServiceAssistant.IsInstalled = If(GetInstalledVersion(GALProgramOption.JIMASSERVICEASSISTANT) IsNot Nothing, True, False)
             ServiceAssistant.IsUpdating = False
             ServiceAssistant.IsUninstalling = False
             ServiceAssistant.ProgressPercentage = 0
@@ -168,8 +168,8 @@ Friend Class TrayServiceHost
             Dim sql As New ProgramInfo
             sql.Program = GALProgramOption.SQL_UPDATE_MANAGER
             sql.Name = sql.Program.ToString
-            sql.Version = IsApplicationInstalled(sql.Program)
-            sql.IsInstalled = If(IsApplicationInstalled(GALProgramOption.SQL_UPDATE_MANAGER) IsNot Nothing, True, False)
+            sql.Version = GetInstalledVersion(sql.Program)
+            sql.IsInstalled = If(GetInstalledVersion(GALProgramOption.SQL_UPDATE_MANAGER) IsNot Nothing, True, False)
             sql.IsUpdating = False
             sql.IsUninstalling = False
             sql.ProgressPercentage = 0
@@ -179,8 +179,8 @@ Friend Class TrayServiceHost
             Dim NetFrameWork As New ProgramInfo
             NetFrameWork.Program = GALProgramOption.NET_FRAMEWORK
             NetFrameWork.Name = NetFrameWork.Program.ToString
-            NetFrameWork.Version = IsApplicationInstalled(NetFrameWork.Program)
-            NetFrameWork.IsInstalled = If(IsApplicationInstalled(GALProgramOption.NET_FRAMEWORK) IsNot Nothing, True, False)
+            NetFrameWork.Version = GetInstalledVersion(NetFrameWork.Program)
+            NetFrameWork.IsInstalled = If(GetInstalledVersion(GALProgramOption.NET_FRAMEWORK) IsNot Nothing, True, False)
             NetFrameWork.IsUpdating = False
             NetFrameWork.IsUninstalling = False
             NetFrameWork.ProgressPercentage = 0
@@ -190,8 +190,8 @@ Friend Class TrayServiceHost
             Dim ElementsUpdater As New ProgramInfo
             ElementsUpdater.Program = GALProgramOption.ELEMENTSUPDATER
             ElementsUpdater.Name = ElementsUpdater.Program.ToString
-            ElementsUpdater.Version = IsApplicationInstalled(ElementsUpdater.Program)
-            ElementsUpdater.IsInstalled = If(IsApplicationInstalled(GALProgramOption.ELEMENTSUPDATER) IsNot Nothing, True, False)
+            ElementsUpdater.Version = GetInstalledVersion(ElementsUpdater.Program)
+            ElementsUpdater.IsInstalled = If(GetInstalledVersion(GALProgramOption.ELEMENTSUPDATER) IsNot Nothing, True, False)
             ElementsUpdater.IsUpdating = False
             ElementsUpdater.IsUninstalling = False
             ElementsUpdater.ProgressPercentage = 0
@@ -201,8 +201,8 @@ Friend Class TrayServiceHost
             Dim CPSSquirrels As New ProgramInfo
             CPSSquirrels.Program = GALProgramOption.SQUIRRELS_UPDATER
             CPSSquirrels.Name = CPSSquirrels.Program.ToString
-            CPSSquirrels.Version = IsApplicationInstalled(CPSSquirrels.Program)
-            CPSSquirrels.IsInstalled = If(IsApplicationInstalled(GALProgramOption.SQUIRRELS_UPDATER) IsNot Nothing, True, False)
+            CPSSquirrels.Version = GetInstalledVersion(CPSSquirrels.Program)
+            CPSSquirrels.IsInstalled = If(GetInstalledVersion(GALProgramOption.SQUIRRELS_UPDATER) IsNot Nothing, True, False)
             CPSSquirrels.IsUpdating = False
             CPSSquirrels.IsUninstalling = False
             CPSSquirrels.ProgressPercentage = 0
@@ -212,8 +212,8 @@ Friend Class TrayServiceHost
             Dim VCDist As New ProgramInfo
             VCDist.Program = GALProgramOption.VCDIST
             VCDist.Name = VCDist.Program.ToString
-            VCDist.Version = IsApplicationInstalled(VCDist.Program)
-            VCDist.IsInstalled = If(IsApplicationInstalled(GALProgramOption.VCDIST) IsNot Nothing, True, False)
+            VCDist.Version = GetInstalledVersion(VCDist.Program)
+            VCDist.IsInstalled = If(GetInstalledVersion(GALProgramOption.VCDIST) IsNot Nothing, True, False)
             VCDist.IsUpdating = False
             VCDist.IsUninstalling = False
             VCDist.ProgressPercentage = 0
@@ -223,8 +223,8 @@ Friend Class TrayServiceHost
             Dim NewReportsManagement As New ProgramInfo
             NewReportsManagement.Program = GALProgramOption.NEWREPORTS
             NewReportsManagement.Name = NewReportsManagement.Program.ToString
-            NewReportsManagement.Version = IsApplicationInstalled(NewReportsManagement.Program)
-            NewReportsManagement.IsInstalled = If(IsApplicationInstalled(GALProgramOption.NEWREPORTS) IsNot Nothing, True, False)
+            NewReportsManagement.Version = GetInstalledVersion(NewReportsManagement.Program)
+            NewReportsManagement.IsInstalled = If(GetInstalledVersion(GALProgramOption.NEWREPORTS) IsNot Nothing, True, False)
             NewReportsManagement.IsUpdating = False
             NewReportsManagement.IsUninstalling = False
             NewReportsManagement.ProgressPercentage = 0
@@ -234,8 +234,8 @@ Friend Class TrayServiceHost
             Dim MasterPortal As New ProgramInfo
             MasterPortal.Program = GALProgramOption.MASTER_PORTAL
             MasterPortal.Name = MasterPortal.Program.ToString
-            MasterPortal.Version = IsApplicationInstalled(MasterPortal.Program)
-            MasterPortal.IsInstalled = If(IsApplicationInstalled(GALProgramOption.MASTER_PORTAL) IsNot Nothing, True, False)
+            MasterPortal.Version = GetInstalledVersion(MasterPortal.Program)
+            MasterPortal.IsInstalled = If(GetInstalledVersion(GALProgramOption.MASTER_PORTAL) IsNot Nothing, True, False)
             MasterPortal.IsUpdating = False
             MasterPortal.IsUninstalling = False
             MasterPortal.ProgressPercentage = 0
@@ -244,7 +244,7 @@ Friend Class TrayServiceHost
 
             ' The progress form has its rows for these programs.
             For Each Program In {GALProgramOption.PCJIMSMain, GALProgramOption.PCJIMSProsecutor, GALProgramOption.PCJIMSImaging, GALProgramOption.PCJIMSPublicDefender, GALProgramOption.PCJIMSJury, GALProgramOption.PCJIMSProbation, GALProgramOption.PCJIMSDropBox, GALProgramOption.PCJIMSBailiff, GALProgramOption.PCJIMSEpay}
-                Dim Version As String = IsApplicationInstalled(Program)
+                Dim Version As String = GetInstalledVersion(Program)
                 InstalledPrograms.Add(Program, New ProgramInfo With {.Program = Program, .Name = Program.ToString, .Version = Version, .IsInstalled = Version IsNot Nothing})
             Next
 
@@ -256,7 +256,7 @@ Friend Class TrayServiceHost
     ''' <summary>
     ''' Returns the version of the program already installed.
     ''' </summary>
-    Private Function IsApplicationInstalled(ByVal Program As GALProgramOption) As String
+    Private Function GetInstalledVersion(ByVal Program As GALProgramOption) As String
 
         Try
             Select Case Program
