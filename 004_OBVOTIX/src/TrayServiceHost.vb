@@ -465,8 +465,8 @@ Friend Class TrayServiceHost
                             ' the user decides. Otherwise IsBusy would stay true and later ticks
                             ' would skip new requests. The message is parsed again inside the
                             ' thread from the same entry text.
-                            Dim renewalThread As New System.Threading.Thread(Sub() ShowAcknowledgementForm(EventLog.UpdateAcknowledgementEventMessage.ParseFromEventMessage(EventLog.ServiceLogs.OBVOTIXServiceAssistant, ent.Message)))
-                            renewalThread.Start()
+                            Dim AckFormThread As New System.Threading.Thread(Sub() ShowAcknowledgementForm(EventLog.UpdateAcknowledgementEventMessage.ParseFromEventMessage(EventLog.ServiceLogs.OBVOTIXServiceAssistant, ent.Message)))
+                            AckFormThread.Start()
                         End If
                     End If
                 Next
