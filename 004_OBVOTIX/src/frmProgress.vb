@@ -114,9 +114,9 @@ Public Class frmProgress
 
 
     ''' <summary>
-    ''' Load all processed Ack Request ID from file once.
+    ''' Load all processed progress message ids from file once.
     ''' </summary>
-    Private Sub LoadProcessedAckRequestIds()
+    Private Sub LoadProcessedPrgMsgIds()
         ' Blank lines are skipped and ids are trimmed; the HashSet drops duplicates. Read errors
         ' propagate to the Load handler, which ignores them.
         If IO.File.Exists(ProcessedPrgMsgFilePath) Then
@@ -130,9 +130,9 @@ Public Class frmProgress
     End Sub
 
     ''' <summary>
-    ''' Append once processed Ack Request ID into file.
+    ''' Append once processed progress message ids into file.
     ''' </summary>
-    Private Sub SaveProcessPrgMsg()
+    Private Sub SaveProcessedPrgMsgIds()
         Try
 
             ' The file is created on the first save, and later saves append the set. Write errors
@@ -556,7 +556,7 @@ Public Class frmProgress
         End Try
 
         ' Save once 
-        SaveProcessPrgMsg()
+        SaveProcessedPrgMsgIds()
 
         Return newMessages
     End Function
@@ -848,8 +848,8 @@ Public Class frmProgress
     ''' </summary>
     Private Sub frmProgress_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            ' Load previously processed AckRequestId
-            LoadProcessedAckRequestIds()
+            ' Load previously processed progress message ids
+            LoadProcessedPrgMsgIds()
 
             ' Initialize with current data if available
             If TrayHost IsNot Nothing Then
