@@ -264,8 +264,7 @@ Friend Class TrayServiceHost
                 Case GALProgramOption.UNKNOWN
                 Case Else
                     Dim resultPath As String = String.Empty
-                    Dim bolFound As Boolean = FolderFunctions.IsProgramAvailable(Program, resultPath)
-                    If bolFound Then
+                    If FolderFunctions.IsProgramAvailable(Program, resultPath) Then
                         ' An empty path from IsProgramAvailable falls back to GetProgramPath.
                         If String.IsNullOrEmpty(resultPath) Then
                             resultPath = FolderFunctions.GetProgramPath(Program, "")
@@ -483,8 +482,7 @@ Friend Class TrayServiceHost
         Try
             Dim AckForm As New frmAcknowledgement
             Dim msg As New EventLog.UpdateAcknowledgementEventMessage(EventLog.ServiceLogs.OBVOTIXServiceAssistant, Request.UniqueId, True, EventLog.UpdateAcknowledgementEventMessage.AcknowledgementEventMessageTypes.ACKNOWLEDGEMENT_RESPONSE)
-            Dim dr As DialogResult = AckForm.ShowDialog()
-            If dr = DialogResult.OK Then
+            If AckForm.ShowDialog() = DialogResult.OK Then
                 msg.UserAccepted = True
             Else
                 msg.UserAccepted = False
@@ -731,11 +729,8 @@ Friend Class TrayServiceHost
                     Exit For
                 End If
 
-                Dim message As String = entry.Message
-                Dim eventTime As DateTime = entry.TimeGenerated
-
                 ' Parse the progress message to extract program info
-                Dim progressInfo As ProgramInfo = ParseProgressMessage(message, eventTime)
+                Dim progressInfo As ProgramInfo = ParseProgressMessage(entry.Message, entry.TimeGenerated)
 
                 If progressInfo IsNot Nothing Then
                     UpdateProgramProgress(progressInfo)

@@ -174,10 +174,7 @@ Public Class frmProgress
 
             ' Update UI for each program
             For Each kvp In Data
-                Dim programKey = kvp.Key
-                Dim programInfo = kvp.Value
-
-                UpdateProgramUI(programKey, programInfo)
+                UpdateProgramUI(kvp.Key, kvp.Value)
             Next
 
             ' Update form title and status
