@@ -696,7 +696,7 @@ Friend Class TrayServiceHost
                     Dim entry = entries(i)
 
                     ' Only process Update Progress events (ID 12982) that are recent
-                    If entry.InstanceId = 12982 AndAlso entry.TimeGenerated >= timeThreshold Then
+                    If entry.InstanceId = EventLog.EventIDs.UPDATE_MESSAGE AndAlso entry.TimeGenerated >= timeThreshold Then
                         recentProgressEvents.Add(entry)
                     End If
                 Next

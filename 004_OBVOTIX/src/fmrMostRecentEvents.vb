@@ -300,7 +300,7 @@ Public Class fmrMostRecentEvents
         Try
             ' Both predicates require the same InstanceId and split on the "[PROGRESS_UPDATE]"
             ' tag, so an entry is at most one of the two kinds.
-            Return entry.InstanceId = 12982 AndAlso
+            Return entry.InstanceId = OBVOTIX.EventLog.EventIDs.UPDATE_MESSAGE AndAlso
                    entry.Message IsNot Nothing AndAlso entry.Message.Contains("[PROGRESS_UPDATE]")
         Catch ex As Exception
             Return False
@@ -311,7 +311,7 @@ Public Class fmrMostRecentEvents
         Try
             ' "install" also matches "uninstall", and "update" also matches "updated", so these
             ' five words accept any message that mentions those operations.
-            Return entry.InstanceId = 12982 AndAlso
+            Return entry.InstanceId = OBVOTIX.EventLog.EventIDs.UPDATE_MESSAGE AndAlso
                    entry.Message IsNot Nothing AndAlso
                    Not entry.Message.Contains("[PROGRESS_UPDATE]") AndAlso
                    (entry.Message.ToLower().Contains("install") OrElse entry.Message.ToLower().Contains("update") OrElse entry.Message.ToLower().Contains("uninstall") OrElse entry.Message.ToLower().Contains("completed") OrElse entry.Message.ToLower().Contains("failed"))

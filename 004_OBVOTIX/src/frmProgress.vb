@@ -518,7 +518,7 @@ Public Class frmProgress
                 ' [PROGRESS_UPDATE] marker.
                 If logEntry.Index > LastEventLogIndex AndAlso
                logEntry.TimeGenerated >= cutoffTime.AddMinutes(-5) AndAlso
-               logEntry.InstanceId = 12982 AndAlso
+               logEntry.InstanceId = EventLog.EventIDs.UPDATE_MESSAGE AndAlso
                logEntry.Message IsNot Nothing AndAlso
                logEntry.Message.Contains("[PROGRESS_UPDATE]") Then
 

@@ -231,13 +231,13 @@ Public Class frmRequestPasswordReset
         Try
             ' Use EventID 24213 - Password reset requests
             If eventLogger IsNot Nothing Then
-                ' The fallback passes 24213UI directly; keep it equal to the id used here so both
+                ' The fallback passes the same EventIDs member as here, so both
                 ' paths record the same event. A failure goes up to the click handler's error
                 ' message, so no success is shown for a request that was not recorded.
                 eventLogger.SendEventMessage(EventIDs.PASSWORD_RESET_REQUEST, $"[PASSWORD_RESET_REQUEST] {requestDetails}")
             Else
                 ' If eventLogger is not initialized, use the static method
-                OBVOTIXEventLogger.SendEventMessage(ServiceLogs.ServiceAssistant, 24213UI,
+                OBVOTIXEventLogger.SendEventMessage(ServiceLogs.ServiceAssistant, EventIDs.PASSWORD_RESET_REQUEST,
                                                 $"[PASSWORD_RESET_REQUEST] {requestDetails}")
             End If
         Catch ex As Exception
