@@ -58,7 +58,7 @@ Public Class UpdateServiceApiClient
         Return TargetFullPath
     End Function
 
-    Public Shared Function DownloadExecutable(ByVal ExecutableName As String, ByVal SavePath As String, ByVal ResposneMessageId As String, ByVal GalProgram As GALProgramOption, ByVal ClientID As String, ByVal OperationType As String, ByVal OperationProgressPercent As Integer, ByRef CancellationPending As Boolean, ByRef IsCancelled As Boolean, Optional ByVal RetryDownloadCount As Integer = 1) As Boolean
+    Public Shared Function DownloadExecutable(ByVal ExecutableName As String, ByVal SavePath As String, ByVal ResponseMessageId As String, ByVal GalProgram As GALProgramOption, ByVal ClientID As String, ByVal OperationType As String, ByVal OperationProgressPercent As Integer, ByRef CancellationPending As Boolean, ByRef IsCancelled As Boolean, Optional ByVal RetryDownloadCount As Integer = 1) As Boolean
         Dim TargetFilePath As String = Nothing
         Try
             TargetFilePath = ResolvePathInsideFolder(SavePath, ExecutableName)
@@ -131,7 +131,7 @@ Public Class UpdateServiceApiClient
                                     DownloadSpeedBytesPerSecond = (DownloadSpeedMbps * 1000000) / 8
                                     ElapsedTime = ContentLength / DownloadSpeedBytesPerSecond
 
-                                    SendProgressStatus($"Estimate file download time {Date.Now.Add(System.TimeSpan.FromSeconds(ElapsedTime)):MM/dd/yyyy HHmm}", ClientID, GalProgram, OperationType, ResposneMessageId, 0)
+                                    SendProgressStatus($"Estimate file download time {Date.Now.Add(System.TimeSpan.FromSeconds(ElapsedTime)):MM/dd/yyyy HHmm}", ClientID, GalProgram, OperationType, ResponseMessageId, 0)
                                     Logger.WriteEntry($"Estimate file download time {Date.Now.Add(System.TimeSpan.FromSeconds(ElapsedTime)):MM/dd/yyyy HHmm}")
                                 End If
 
@@ -139,13 +139,13 @@ Public Class UpdateServiceApiClient
                             End If
 
                             If BytesReadBeforeSendingProgress >= 1024 * 1024 Then
-                                SendDownloadProgressStatus(ClientID, TotalBytesRead, OperationProgressPercent, GalProgram, ContentLength, ResposneMessageId)
+                                SendDownloadProgressStatus(ClientID, TotalBytesRead, OperationProgressPercent, GalProgram, ContentLength, ResponseMessageId)
                                 BytesReadBeforeSendingProgress = 0
                             End If
                         Loop While BytesRead <> 0
 
                         If TotalBytesRead = ContentLength Then
-                            SendDownloadProgressStatus(ClientID, 1, OperationProgressPercent + 2, GalProgram, 1, ResposneMessageId)
+                            SendDownloadProgressStatus(ClientID, 1, OperationProgressPercent + 2, GalProgram, 1, ResponseMessageId)
                             Logger.WriteEntry("download finished")
                         End If
                     End Using
