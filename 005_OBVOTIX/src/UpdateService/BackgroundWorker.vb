@@ -204,10 +204,10 @@ Namespace UpdateService
         ''' Updates Status, then the local log, then the server. Any exception is swallowed, so a
         ''' throwing log call also skips the server report.
         ''' </summary>
-        Private Sub SendProgress(UnintallStatus As OperationStatus, StatusMessage As String, LogTimestamp As Date, ProgressPercentage As Integer)
+        Private Sub SendProgress(UninstallStatus As OperationStatus, StatusMessage As String, LogTimestamp As Date, ProgressPercentage As Integer)
             Try
-                PropertyVarStatus = UnintallStatus
-                UninstallLog.AddLogEntry(UnintallStatus, StatusMessage, LogTimestamp, ProgressPercentage)
+                PropertyVarStatus = UninstallStatus
+                UninstallLog.AddLogEntry(UninstallStatus, StatusMessage, LogTimestamp, ProgressPercentage)
                 UpdateServiceApiClient.SendProgressStatus(StatusMessage, ClientId, GalProgramOption, "UNINSTALL", ResponseMessageId, ProgressPercentage)
             Catch ex As Exception
             End Try
