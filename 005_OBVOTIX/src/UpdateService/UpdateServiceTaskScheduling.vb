@@ -9,7 +9,7 @@ Namespace UpdateService
     ''' privilege level. The task is removed afterwards.
     ''' </summary>
     Public Class UpdateServiceTaskScheduling
-        Public Shared Function RestartGalProgram(GalProgamMainExeFullPath As String) As Boolean
+        Public Shared Function RestartGalProgram(GalProgramMainExeFullPath As String) As Boolean
             Dim swUpdate As GalWindowsTask
             Dim CurrentUsername As String
             Dim result As Boolean
@@ -18,23 +18,23 @@ Namespace UpdateService
             Try
                 ' The file must exist and pass the signature check before any task is touched.
                 ' Either failure returns False with nothing scheduled.
-                If Not File.Exists(GalProgamMainExeFullPath) Then Return False
+                If Not File.Exists(GalProgramMainExeFullPath) Then Return False
                 Dim verifier As New CodeSigning.SignatureVerifier()
                 Dim result1 As CodeSigning.SignatureVerificationResult
-                result1 = verifier.VerifyFile(GalProgamMainExeFullPath)
+                result1 = verifier.VerifyFile(GalProgramMainExeFullPath)
                 If Not result1.IsTrustedGalFile Then
                     Return False
                 End If
                 ' For C:\Apps\Foo.exe the name is RestartGALProgram_Foo, so programs with the same
                 ' file name in different folders share one task.
-                scheduledTaskName = String.Format("RestartGALProgram_{0}", Path.GetFileNameWithoutExtension(GalProgamMainExeFullPath))
+                scheduledTaskName = String.Format("RestartGALProgram_{0}", Path.GetFileNameWithoutExtension(GalProgramMainExeFullPath))
                 If TaskService.IsGALTaskRegistered(scheduledTaskName) Then
                     TaskService.DeleteGALTask(scheduledTaskName)
                 End If
                 swUpdate = New GalWindowsTask(scheduledTaskName, Nothing)
                 swUpdate.TaskPrivilegeLevel = TaskService.PrivilegeLevel.PrivilegeHighest
                 swUpdate.LogonType = TaskService.SecurityLogonType.TASK_LOGON_INTERACTIVE_TOKEN
-                swUpdate.AddExecAction(GalProgamMainExeFullPath, Path.GetDirectoryName(GalProgamMainExeFullPath), Nothing)
+                swUpdate.AddExecAction(GalProgramMainExeFullPath, Path.GetDirectoryName(GalProgramMainExeFullPath), Nothing)
                 CurrentUsername = ClientMachineInfo.DomainAndUsername
                 ' With no interactive user there is no session to run in, so nothing is registered
                 ' and False is returned.
