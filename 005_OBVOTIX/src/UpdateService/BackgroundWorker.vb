@@ -354,7 +354,7 @@ Namespace UpdateService
                 Dim restartFailureCount As Integer
                 ' Holds milliseconds from GetDelayBasedOnAttempts. Both counters keep their values
                 ' across loop passes.
-                Dim delaySeconds As Integer
+                Dim delayMilliseconds As Integer
 
                 While Not CancellationTokenSource.Token.IsCancellationRequested AndAlso Not CancellationPending
                     Dim attemptedRestart As Boolean = False
@@ -368,13 +368,13 @@ Namespace UpdateService
                                 ' A success resets the backoff, so the next failure waits 1 minute
                                 ' again.
                                 restartFailureCount = 0
-                                delaySeconds = 0
+                                delayMilliseconds = 0
                                 OBVOTIXEventLog.WriteEntry("Successfully restarted OBVOTIXNotificationArea.exe")
                                 Me.ReportProgress(100, "OBVOTIXNotificationArea.exe restarted successfully")
                             Else
                                 ' Restart failed
                                 restartFailureCount += 1
-                                delaySeconds = GetDelayBasedOnAttempts(restartFailureCount)
+                                delayMilliseconds = GetDelayBasedOnAttempts(restartFailureCount)
                                 OBVOTIXEventLog.WriteEntry("Failed to restart OBVOTIXNotificationArea.exe")
                                 Me.ReportProgress(0, "Failed to restart OBVOTIXNotificationArea.exe")
                             End If
@@ -393,7 +393,7 @@ Namespace UpdateService
                         ' After the third failure in a row this is 5000 + 1800000 ms, about 30
                         ' minutes 5 seconds. After a success it is 5 seconds before the next
                         ' check.
-                        Threading.Thread.Sleep(5000 + delaySeconds) ' Wait a short time plus the delay after a failed restart
+                        Threading.Thread.Sleep(5000 + delayMilliseconds) ' Wait a short time plus the delay after a failed restart
                     End If
                 End While
 

@@ -198,13 +198,13 @@ Public Class ServiceAssistantUtilities
     ''' <param name="SessionId">The session identifier to check.</param>
     ''' <returns>True if the session is active; otherwise False.</returns>
     Private Shared Function IsSessionActive(SessionId As Integer) As Boolean
-        Dim NextPointer As IntPtr = IntPtr.Zero
+        Dim SessionInfoBuffer As IntPtr = IntPtr.Zero
         Dim Count As Integer = 0
         Try
             ' A zero server handle means the local machine, and Version must be 1.
-            If WTSEnumerateSessions(IntPtr.Zero, 0, 1, NextPointer, Count) Then
-                Dim NextSize As Integer = Marshal.SizeOf(GetType(WTS_SESSION_INFO))
-                Dim Current As IntPtr = NextPointer
+            If WTSEnumerateSessions(IntPtr.Zero, 0, 1, SessionInfoBuffer, Count) Then
+                Dim SessionInfoSize As Integer = Marshal.SizeOf(GetType(WTS_SESSION_INFO))
+                Dim Current As IntPtr = SessionInfoBuffer
                 For i = 0 To Count - 1
                     Dim Info As WTS_SESSION_INFO = CType(Marshal.PtrToStructure(Current, GetType(WTS_SESSION_INFO)), WTS_SESSION_INFO)
                     If Info.SessionId = SessionId AndAlso Info.State = WTS_CONNECTSTATE_CLASS.WTSActive Then
@@ -212,14 +212,14 @@ Public Class ServiceAssistantUtilities
                     End If
                     ' Entries form one contiguous array, so each step advances by the marshalled
                     ' size of one entry.
-                    Current = IntPtr.Add(Current, NextSize)
+                    Current = IntPtr.Add(Current, SessionInfoSize)
                 Next
             End If
         Catch ex As Exception
             ' ignore and fallback
         Finally
             ' Freeing in Finally releases the buffer even when the loop returns True early.
-            If NextPointer <> IntPtr.Zero Then WTSFreeMemory(NextPointer)
+            If SessionInfoBuffer <> IntPtr.Zero Then WTSFreeMemory(SessionInfoBuffer)
         End Try
         Return False
     End Function

@@ -156,13 +156,13 @@ ShowPrompt:
 
         Private Shared Function WaitForAcknowledgementResponse(processId As String) As Boolean
             Dim Instance As UpdateAcknowledgementSynchronizer
-            Dim waitStartTime = 0
+            Dim waitedMilliseconds = 0
 
             ' Polls once a second for up to 180000 ms, which is 180 polls or 3 minutes, and gives
             ' False on timeout.
-            While waitStartTime < 180000
+            While waitedMilliseconds < 180000
                 Threading.Thread.Sleep(1000)
-                waitStartTime += 1000
+                waitedMilliseconds += 1000
 
                 SyncLock SyncLockObject
                     ' Re-reads the file on each poll so that answers saved by other processes are

@@ -343,15 +343,15 @@ Namespace UpdateService
                 Dim existingVersionInstalled As String
                 Dim messageText As String
 
-                Dim checksumIsOK As Boolean = False
-                Dim wasDownloaded As Boolean = False
+                Dim cancellationPending As Boolean = False
+                Dim isCancelled As Boolean = False
                 Dim downloadSucceeded = UpdateServiceApiClient.DownloadExecutable(updateFile,
                                                     workingDirectoryPath,
                                                     messageId,
                                                     galProgramId,
                                                     currentClientId,
                                                     sectionRegistry,
-                                                    progressPercent, checksumIsOK, wasDownloaded, 1)
+                                                    progressPercent, cancellationPending, isCancelled, 1)
 
                 If Not downloadSucceeded Then
                     UpdateServiceApiClient.SendProgressStatus(

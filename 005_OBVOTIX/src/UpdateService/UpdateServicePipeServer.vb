@@ -386,18 +386,18 @@ Namespace UpdateService
                 Debug.Print(Result)
             End Using
 
-            Dim IsAppRunning As String
+            Dim IsAPIRunning As String
             If Await GalPCDomainNameProvider.IsUpdateServiceAPIAvailable() Then
-                IsAppRunning = "Running"
+                IsAPIRunning = "Running"
             Else
-                IsAppRunning = "Unreacheable"
+                IsAPIRunning = "Unreacheable"
             End If
 
             Dim Version As String = GalProgramUtilities.GetInstalledGalProgramVersion(GALProgramOption.UpdateService)
 
             Dim StatusElement As New XElement("Status",
                                               New XElement("Result", Result),
-                                              New XElement("IsAPIRunning", IsAppRunning),
+                                              New XElement("IsAPIRunning", IsAPIRunning),
                                               New XElement("Version", Version))
 
             Return StatusElement
