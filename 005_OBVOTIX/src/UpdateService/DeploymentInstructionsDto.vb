@@ -89,7 +89,7 @@ Public Class DeploymentInstructionsDto
                 MyBase.WriteToFile()
                 ' Read while the temporary name is still set, so it names the plain copy that is
                 ' deleted below, also when encrypting fails.
-                Dim fNam = Me.XmlFilePath
+                Dim plainFilePath = Me.XmlFilePath
                 Try
                     ' Encrypts the temporary file into "<original name>.xml" in the same subfolder,
                     ' using the key read from the "enc" app setting.
@@ -97,7 +97,7 @@ Public Class DeploymentInstructionsDto
                 Finally
                     ' Restores the caller's name so the object again refers to the final file.
                     Me.XmlFileName = xmlFile
-                    If IO.File.Exists(fNam) Then IO.File.Delete(fNam)
+                    If IO.File.Exists(plainFilePath) Then IO.File.Delete(plainFilePath)
                 End Try
             Else
                 MyBase.WriteToFile()

@@ -20,9 +20,9 @@ Namespace UpdateService
                 ' Either failure returns False with nothing scheduled.
                 If Not File.Exists(GalProgramMainExeFullPath) Then Return False
                 Dim verifier As New CodeSigning.SignatureVerifier()
-                Dim result1 As CodeSigning.SignatureVerificationResult
-                result1 = verifier.VerifyFile(GalProgramMainExeFullPath)
-                If Not result1.IsTrustedGalFile Then
+                Dim verificationResult As CodeSigning.SignatureVerificationResult
+                verificationResult = verifier.VerifyFile(GalProgramMainExeFullPath)
+                If Not verificationResult.IsTrustedGalFile Then
                     Return False
                 End If
                 ' For C:\Apps\Foo.exe the name is RestartGALProgram_Foo, so programs with the same
@@ -80,9 +80,9 @@ Namespace UpdateService
                 If ServiceAssistantUtilities.IsOBVOTIXNotificationAreaRunning() Then Return True
                 If Not File.Exists(OBVOTIXNotificationAreaFullPath) Then Return False
                 Dim verifier As New CodeSigning.SignatureVerifier()
-                Dim result1 As CodeSigning.SignatureVerificationResult
-                result1 = verifier.VerifyFile(OBVOTIXNotificationAreaFullPath)
-                If Not result1.IsTrustedGalFile Then Return False
+                Dim verificationResult As CodeSigning.SignatureVerificationResult
+                verificationResult = verifier.VerifyFile(OBVOTIXNotificationAreaFullPath)
+                If Not verificationResult.IsTrustedGalFile Then Return False
 
                 If TaskService.IsGALTaskRegistered(scheduledTaskName) Then
                     TaskService.DeleteGALTask(scheduledTaskName)

@@ -158,15 +158,15 @@ Namespace UpdateService
             ' check when that value is not above zero.
             If Long.TryParse(Cols(3).Trim(), Size) Then Entry.FileSizeBytes = Size
 
-            Dim Path4 As String = If(Cols.Length > 4, Cols(4).Trim(), String.Empty)
+            Dim LocalOrUncPath As String = If(Cols.Length > 4, Cols(4).Trim(), String.Empty)
             Dim Ver As Integer, MinVer As Integer
 
             ' A column 4 starting with \\ means column 5 is skipped. With columns
             ' "…\t\\x\ty\t3\t7", major is 3 and minor is 7; with a local path the same numbers sit
             ' at columns 5 and 6. Missing or non-numeric version columns leave the defaults.
-            If Path4.StartsWith("\\") Then
+            If LocalOrUncPath.StartsWith("\\") Then
                 ' UNC-commented file: version metadata shifted right by one column
-                Entry.UncSourcePath = Path4
+                Entry.UncSourcePath = LocalOrUncPath
                 If Cols.Length > 6 AndAlso Integer.TryParse(Cols(6).Trim(), Ver) Then Entry.MajorVersion = Ver
                 If Cols.Length > 7 AndAlso Integer.TryParse(Cols(7).Trim(), MinVer) Then Entry.MinorVersion = MinVer
             Else

@@ -46,14 +46,14 @@ Namespace UpdateService
         ''' </summary>
         ''' <param name="inputFile">The path to the input file to be encrypted.</param>
         ''' <param name="outputFile">The path where the encrypted file will be saved.</param>
-        ''' <param name="p">The password used for encryption.</param>
-        Public Shared Sub EncryptFile(ByVal inputFile As String, ByVal outputFile As String, ByVal p As String)
+        ''' <param name="password">The password used for encryption.</param>
+        Public Shared Sub EncryptFile(ByVal inputFile As String, ByVal outputFile As String, ByVal password As String)
             ' File layout is a 32-byte random salt, then AES-256-CBC ciphertext with PKCS7
             ' padding. A new salt per file gives a different key and IV each time, even for the
             ' same password.
             Dim salt As Byte() = GenerateRandomSalt()
             ' Derived before the output file is made, so a missing password leaves no file.
-            Dim key As New Rfc2898DeriveBytes(p, salt, ITERATIONS)
+            Dim key As New Rfc2898DeriveBytes(password, salt, ITERATIONS)
             Using writer As New FileStream(outputFile, FileMode.Create, FileAccess.Write)
                 ' Write the salt to the output file, to be reused later when file needs to be decrypted.
                 writer.Write(salt, 0, salt.Length)
@@ -85,8 +85,8 @@ Namespace UpdateService
         ''' </summary>
         ''' <param name="inputFile">The path to the input file to be decrypted.</param>
         ''' <param name="outputFile">The path where the decrypted file will be saved.</param>
-        ''' <param name="p">The password used for decryption.</param>
-        Public Shared Sub DecryptFile(ByVal inputFile As String, ByVal outputFile As String, ByVal p As String)
+        ''' <param name="password">The password used for decryption.</param>
+        Public Shared Sub DecryptFile(ByVal inputFile As String, ByVal outputFile As String, ByVal password As String)
             Dim salt As Byte() = New Byte(SALT_SIZE - 1) {}
             Using reader As New FileStream(inputFile, FileMode.Open, FileAccess.Read)
                 ' Read the salt from the input file.
@@ -95,7 +95,7 @@ Namespace UpdateService
                     Throw New InvalidDataException("Invalid or missing salt in encrypted file.")
                 End If
 
-                Dim key As New Rfc2898DeriveBytes(p, salt, ITERATIONS)
+                Dim key As New Rfc2898DeriveBytes(password, salt, ITERATIONS)
 
                 Using aesAlg As Aes = Aes.Create()
                     aesAlg.KeySize = 256
