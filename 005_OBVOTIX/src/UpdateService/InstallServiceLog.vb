@@ -22,7 +22,7 @@ Public Class InstallServiceLog
     Public Property UpdateLogEntries As List(Of UpdateLogEntry)
 
     Public Sub New(FileName As String)
-        MyBase.New(FileName, CType(Nothing, String))
+        MyBase.New(FileName, Nothing)
         ' The file name doubles as the update id, so each update has its own log file.
         UpdateId = FileName
         UpdateLogEntries = New List(Of UpdateLogEntry)()
@@ -32,7 +32,7 @@ Public Class InstallServiceLog
     ''' UpdateLogEntries stays Nothing here; only the public constructor creates the list.
     ''' </summary>
     Protected Sub New()
-        MyBase.New(String.Empty, CType(Nothing, String))
+        MyBase.New(String.Empty, Nothing)
     End Sub
 
     Public Sub AddLogEntry(UpdateStatus As BackgroundWorker.OperationStatus, StatusMessage As String, LogTimestamp As Date, ProgressPercentage As Integer)
