@@ -220,16 +220,14 @@ Namespace UpdateService
 
             Dim stdOut As String = Nothing
             Dim stdErr As String = Nothing
-            Dim returnResult As Boolean
             ExecuteUninstall = GalProgramUtilities.RunExecutable(ExeFile, Arguments, stdOut, stdErr)
             If ExecuteUninstall = True Then
                 SendProgress(OperationStatus.InProgress, $"Run {UninstallString} - completed.", Now, 80)
-                returnResult = ExecuteUninstall
             Else
                 Throw New Exception($"Uninstall run failed.")
             End If
 
-            Return returnResult
+            Return ExecuteUninstall
         End Function
 
         ''' <summary>
@@ -329,8 +327,7 @@ Namespace UpdateService
             ' Select Case True takes the first Case whose condition is True. By failure count: 1–2
             ' gives 1 minute, 3–9 gives 30 minutes, 10–29 gives 2 hours, 30–39 gives 8 hours, and
             ' 40 or more gives 12 hours.
-            Dim att = True
-            Select Case att
+            Select Case True
                 Case AttemptNumber < 3
                     Return 60000
                 Case AttemptNumber >= 3 And AttemptNumber < 10

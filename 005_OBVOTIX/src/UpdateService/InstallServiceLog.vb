@@ -56,8 +56,7 @@ Public Class InstallServiceLog
     End Sub
 
     Public Shared Function LoadLogFromFile(FileName As String) As InstallServiceLog
-        Dim Log = XmlSerializableBase.ReadFromFile(Of InstallServiceLog)(FileName)
-        Return Log
+        Return XmlSerializableBase.ReadFromFile(Of InstallServiceLog)(FileName)
     End Function
 End Class
 End Namespace

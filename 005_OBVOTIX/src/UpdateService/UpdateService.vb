@@ -332,26 +332,18 @@ Namespace UpdateService
         Private Function RunSelfUpdate(ByVal Update As UpdateMessage) As Boolean
             Try
 
-                Dim updateFile As String = Update.FilenameForUpdate
-                Dim workingDirectoryPath As String = WorkingDirectory.GetWorkingDirectory()
-                Dim messageId As String = Update.MessageID
-                Dim galProgramId As GALProgramOption = GALProgramOption.UpdateService
-                Dim currentClientId As String = ClientID
-                Dim sectionRegistry = jmKeyServiceSelfUpdate
-                Dim progressPercent As Integer = 25
-
                 Dim existingVersionInstalled As String
                 Dim messageText As String
 
                 Dim cancellationPending As Boolean = False
                 Dim isCancelled As Boolean = False
-                Dim downloadSucceeded = UpdateServiceApiClient.DownloadExecutable(updateFile,
-                                                    workingDirectoryPath,
-                                                    messageId,
-                                                    galProgramId,
-                                                    currentClientId,
-                                                    sectionRegistry,
-                                                    progressPercent, cancellationPending, isCancelled, 1)
+                Dim downloadSucceeded = UpdateServiceApiClient.DownloadExecutable(Update.FilenameForUpdate,
+                                                    WorkingDirectory.GetWorkingDirectory(),
+                                                    Update.MessageID,
+                                                    GALProgramOption.UpdateService,
+                                                    ClientID,
+                                                    jmKeyServiceSelfUpdate,
+                                                    25, cancellationPending, isCancelled, 1)
 
                 If Not downloadSucceeded Then
                     UpdateServiceApiClient.SendProgressStatus(

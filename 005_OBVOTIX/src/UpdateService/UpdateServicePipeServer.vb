@@ -395,12 +395,10 @@ Namespace UpdateService
 
             Dim Version As String = GalProgramUtilities.GetInstalledGalProgramVersion(GALProgramOption.UpdateService)
 
-            Dim StatusElement As New XElement("Status",
+            Return New XElement("Status",
                                               New XElement("Result", Result),
                                               New XElement("IsAPIRunning", IsAPIRunning),
                                               New XElement("Version", Version))
-
-            Return StatusElement
 
         End Function
 
