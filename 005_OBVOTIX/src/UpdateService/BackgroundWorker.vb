@@ -167,7 +167,7 @@ Namespace UpdateService
                                 Throw New Exception("Unistaller is not present.")
                             End If
                         Else
-                            Throw New Exception($"Unable to find uninstall string for program '{GalProgramToUninstall}' published by '{"Talrazo Associates, Ltd."}' with version '{Version}'.")
+                            Throw New Exception($"Unable to find uninstall string for program '{GalProgramToUninstall}' published by '{GalProgramUtilities.GalPublisherRegistryValue}' with version '{Version}'.")
                         End If
                     End If
                 Else

@@ -465,8 +465,8 @@ Public Class InstallWorker
             NotificationSynchronizer.CleanupExpiredNotifications()
 
             ' delete the mupd file if options have been met.
-            If UpdateMustSucceed AndAlso File.Exists(Path.Combine(WorkingDirectory.GetWorkingDirectory(), WorkingDirectory.CommonXmlFilesDirectory, "mupd", String.Format("{0}.xml", ProcessId))) AndAlso (PropertyVarStatus = OperationStatus.Completed Or PropertyVarStatus = OperationStatus.Cancelled) Then
-                File.Delete(Path.Combine(WorkingDirectory.GetWorkingDirectory(), WorkingDirectory.CommonXmlFilesDirectory, "mupd", String.Format("{0}.xml", ProcessId)))
+            If UpdateMustSucceed AndAlso File.Exists(Path.Combine(WorkingDirectory.GetWorkingDirectory(), WorkingDirectory.CommonXmlFilesDirectory, DeploymentInstructionsDto.XmlSubfolder, String.Format("{0}.xml", ProcessId))) AndAlso (PropertyVarStatus = OperationStatus.Completed Or PropertyVarStatus = OperationStatus.Cancelled) Then
+                File.Delete(Path.Combine(WorkingDirectory.GetWorkingDirectory(), WorkingDirectory.CommonXmlFilesDirectory, DeploymentInstructionsDto.XmlSubfolder, String.Format("{0}.xml", ProcessId)))
             End If
         Catch ex As Exception
             OBVOTIXEventLog.WriteEntry($"Error during cleanup tasks: {ex}")

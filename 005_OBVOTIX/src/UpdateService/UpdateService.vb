@@ -1072,7 +1072,7 @@ Namespace UpdateService
                 tmrCheckForFailedMustUpdates.Stop()
 
                 ' Check for mustupdate files in mupd folder
-                Dim mupdDirectory As String = IO.Path.Combine(WorkingDirectory.GetWorkingDirectory(), WorkingDirectory.CommonXmlFilesDirectory, "mupd")
+                Dim mupdDirectory As String = IO.Path.Combine(WorkingDirectory.GetWorkingDirectory(), WorkingDirectory.CommonXmlFilesDirectory, DeploymentInstructionsDto.XmlSubfolder)
 
                 If Not IO.Directory.Exists(mupdDirectory) Then
                     IO.Directory.CreateDirectory((mupdDirectory))

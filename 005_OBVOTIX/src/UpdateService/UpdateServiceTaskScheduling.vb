@@ -74,7 +74,7 @@ Namespace UpdateService
             Dim scheduledTaskName As String = "RestartOBVOTIXNotificationArea"
             Dim taskCompletedSuccessfully As Boolean
             Dim WorkingDirectoryPath As String = WorkingDirectory.GetWorkingDirectory
-            Dim OBVOTIXNotificationAreaFullPath As String = Path.Combine(WorkingDirectoryPath, String.Format("{0}.exe", "OBVOTIXNotificationArea"))
+            Dim OBVOTIXNotificationAreaFullPath As String = Path.Combine(WorkingDirectoryPath, String.Format("{0}.exe", ServiceAssistantUtilities.ServiceAssistantProcessName))
             Try
                 ' Check if already running
                 If ServiceAssistantUtilities.IsOBVOTIXNotificationAreaRunning() Then Return True
