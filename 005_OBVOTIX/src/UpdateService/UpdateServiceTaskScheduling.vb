@@ -12,7 +12,6 @@ Namespace UpdateService
         Public Shared Function RestartGalProgram(GalProgramMainExeFullPath As String) As Boolean
             Dim swUpdate As GalWindowsTask
             Dim CurrentUsername As String
-            Dim result As Boolean
             Dim scheduledTaskName As String
             Dim taskCompletedSuccessfully As Boolean
             Try
@@ -70,7 +69,6 @@ Namespace UpdateService
         Public Shared Function RestartOBVOTIXNotificationArea() As Boolean
             Dim swUpdate As GalWindowsTask
             Dim CurrentUsername As String
-            Dim result As Boolean
             Dim scheduledTaskName As String = "RestartOBVOTIXNotificationArea"
             Dim taskCompletedSuccessfully As Boolean
             Dim WorkingDirectoryPath As String = WorkingDirectory.GetWorkingDirectory
