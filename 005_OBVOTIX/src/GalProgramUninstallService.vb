@@ -307,13 +307,13 @@ Public Class GalProgramUninstallService
     ''' All exceptions are swallowed, so a logging or network failure never interrupts the
     ''' uninstall. Status is updated before either call can fail.
     ''' </summary>
-    Private Sub SendProgress(UnintallStatus As OperationStatus, StatusMessage As String, LogTimestamp As Date, ProgressPercentage As Integer)
+    Private Sub SendProgress(UninstallStatus As OperationStatus, StatusMessage As String, LogTimestamp As Date, ProgressPercentage As Integer)
 
         Try
 
-            PropertyVarStatus = UnintallStatus
+            PropertyVarStatus = UninstallStatus
 
-            UninstallLog.AddLogEntry(UnintallStatus, StatusMessage, LogTimestamp, ProgressPercentage)
+            UninstallLog.AddLogEntry(UninstallStatus, StatusMessage, LogTimestamp, ProgressPercentage)
 
             GalqueMsgqueApiClient.SendProgressStatus(StatusMessage, ClientId, CurrentGalProgramOption, "UNINSTALL", ResponseMessageId, ProgressPercentage)
 

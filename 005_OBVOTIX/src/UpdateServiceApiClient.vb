@@ -151,7 +151,7 @@ Public Class UpdateServiceApiClient
     ''' This will download the executable to the UpdateService program's startup folder 
     ''' </summary>
     ''' <returns></returns>
-    Public Shared Function DownloadExecutable(ExecutableName As String, SavePath As String, ResposneMessageId As String,
+    Public Shared Function DownloadExecutable(ExecutableName As String, SavePath As String, ResponseMessageId As String,
                                                GalProgram As GALProgramOption, ClientID As String, OperationType As String,
                                                OperationProgressPercent As Integer, ByRef CancellationPending As Boolean,
                                                ByRef IsCancelled As Boolean, Optional RetryDownloadCount As Integer = 1) As Boolean
@@ -178,7 +178,7 @@ Public Class UpdateServiceApiClient
         ' Loop until DownloadIsSuccess is True or failure attempts are met
         Dim attempts As Integer = 0
         Dim maxAttempts As Integer = Math.Max(RetryDownloadCount, 1)
-        Dim loggger As OBVOTIXEventLogger = Nothing
+        Dim logger As OBVOTIXEventLogger = Nothing
 
         ' Resolve the target file and keep it inside the save folder
         Dim targetFilePath As String = Nothing
@@ -207,7 +207,7 @@ Public Class UpdateServiceApiClient
             timeStart = Nothing
 
             Try
-                loggger = New OBVOTIXEventLogger()
+                logger = New OBVOTIXEventLogger()
                 Using client As New HttpClient()
                     response = client.GetAsync(strDownloadExecutableUrl, HttpCompletionOption.ResponseHeadersRead).Result
                     response.EnsureSuccessStatusCode()
@@ -259,8 +259,8 @@ Public Class UpdateServiceApiClient
                                     firstMbDownloadTime = DownloadTotalBytes / firstMbDownloadSpeedBytesPerSecond
 
                                     ' At this point, firstMbDownloadTime represents the estimated time to download the file
-                                    GalqueMsgqueApiClient.SendProgressStatus($"Estimate file download time {Now().Add(TimeSpan.FromSeconds(firstMbDownloadTime)):MM/dd/yyyy HHmm}", ClientID, GalProgram, OperationType, ResposneMessageId, 0)
-                                    loggger.WriteEntry($"Estimate file download time {Now().Add(TimeSpan.FromSeconds(firstMbDownloadTime)):MM/dd/yyyy HHmm}")
+                                    GalqueMsgqueApiClient.SendProgressStatus($"Estimate file download time {Now().Add(TimeSpan.FromSeconds(firstMbDownloadTime)):MM/dd/yyyy HHmm}", ClientID, GalProgram, OperationType, ResponseMessageId, 0)
+                                    logger.WriteEntry($"Estimate file download time {Now().Add(TimeSpan.FromSeconds(firstMbDownloadTime)):MM/dd/yyyy HHmm}")
                                 End If
 
                                 DownloadTimeWasEstimated = True
@@ -268,14 +268,14 @@ Public Class UpdateServiceApiClient
 
                             'Send status every mb downloaded
                             If DownloadCumulativeByteCount >= 1024 * 1024 Then 'At most every MB
-                                GalqueMsgqueApiClient.SendDownloadProgressStatus(ClientID, totalBytesRead, OperationProgressPercent, GalProgram, DownloadTotalBytes, ResposneMessageId)
+                                GalqueMsgqueApiClient.SendDownloadProgressStatus(ClientID, totalBytesRead, OperationProgressPercent, GalProgram, DownloadTotalBytes, ResponseMessageId)
                                 DownloadCumulativeByteCount = 0
                             End If
                         Loop While bytesRead <> 0
 
                         If totalBytesRead = DownloadTotalBytes Then
-                            GalqueMsgqueApiClient.SendDownloadProgressStatus(ClientID, 1, OperationProgressPercent + 2, GalProgram, 1L, ResposneMessageId)
-                            loggger.WriteEntry("download finished")
+                            GalqueMsgqueApiClient.SendDownloadProgressStatus(ClientID, 1, OperationProgressPercent + 2, GalProgram, 1L, ResponseMessageId)
+                            logger.WriteEntry("download finished")
                         End If
                     End Using
 
@@ -288,8 +288,8 @@ Public Class UpdateServiceApiClient
                 End Using
             Catch ex As Exception
                 Try
-                    loggger.WriteEntry(ex.StackTrace)
-                    loggger.WriteEntry(ex.Message)
+                    logger.WriteEntry(ex.StackTrace)
+                    logger.WriteEntry(ex.Message)
                 Catch ex2 As Exception
 
                 End Try

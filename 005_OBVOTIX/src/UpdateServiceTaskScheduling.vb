@@ -10,15 +10,15 @@ Public Class UpdateServiceTaskScheduling
     ''' This function will restart the GAL Program.  It will create a GAL Task to start the program and then monitor the task state.  
     ''' When the task state changes to Ready, the task will be deleted.  If the task state is still running, the function will wait for 60 seconds.
     ''' </summary>
-    ''' <param name="GalProgamMainExeFullPath"></param>
+    ''' <param name="GalProgramMainExeFullPath"></param>
     ''' <returns></returns>
-    Public Shared Function RestartGalProgram(GalProgamMainExeFullPath As String) As Boolean
+    Public Shared Function RestartGalProgram(GalProgramMainExeFullPath As String) As Boolean
         Try
-            If Not File.Exists(GalProgamMainExeFullPath) Then
+            If Not File.Exists(GalProgramMainExeFullPath) Then
                 Return False
             End If
 
-            Dim scheduleTaskName As String = $"RestartGALProgram_{Path.GetFileNameWithoutExtension(GalProgamMainExeFullPath)}"
+            Dim scheduleTaskName As String = $"RestartGALProgram_{Path.GetFileNameWithoutExtension(GalProgramMainExeFullPath)}"
 
             ' Create the Task object
             If TaskService.IsGALTaskRegistered(scheduleTaskName) Then TaskService.DeleteGALTask(scheduleTaskName)
@@ -27,7 +27,7 @@ Public Class UpdateServiceTaskScheduling
             galTask.TaskPrivilegeLevel = TaskService.PrivilegeLevel.Highest
             galTask.LogonType = TaskService.SecurityLogonType.ServiceAccount
 
-            galTask.AddExecAction(GalProgamMainExeFullPath, Path.GetDirectoryName(GalProgamMainExeFullPath), Nothing)
+            galTask.AddExecAction(GalProgramMainExeFullPath, Path.GetDirectoryName(GalProgramMainExeFullPath), Nothing)
 
             ' Get updated user login name
             Dim CurrentLoggedInUserName As String = ClientMachineInfo.DomainAndUsername
