@@ -131,7 +131,7 @@ Public Class GalProgramInstallService
         ' Exit the OnDoWork method if the update is complete or cancelled
         ' Perform the necessary operations for updating
         Dim UpdateCompleted As Boolean = False
-        Dim UpdateSucceeded As Boolean
+        Dim DownloadSucceeded As Boolean
         Dim attempts As Integer
         Dim AttemptsMax As Integer
 
@@ -218,9 +218,9 @@ Public Class GalProgramInstallService
                     End If
                     SendProgress(OperationStatus.InProgress, $"Downloading {Filename}...", Now, 25, GalProgramOption, ProgressStatus.Sending, InstallVersion, $"Downloading {Filename}.")
 
-                    UpdateSucceeded = UpdateServiceApiClient.DownloadExecutable(Filename, GetDownloadDirectory, ResponseMessageId, GalProgramOption, ClientId, "INSTALL", 30, Me.CancellationPending, IsCancelled, RetryDownloadCount)
+                    DownloadSucceeded = UpdateServiceApiClient.DownloadExecutable(Filename, GetDownloadDirectory, ResponseMessageId, GalProgramOption, ClientId, "INSTALL", 30, Me.CancellationPending, IsCancelled, RetryDownloadCount)
 
-                    If UpdateSucceeded Then
+                    If DownloadSucceeded Then
                         If Not File.Exists(Path.Combine(GetDownloadDirectory, Filename)) Then
                             Throw New FileNotFoundException($"Exe file {Filename} not found.")
                         End If
@@ -250,24 +250,24 @@ Public Class GalProgramInstallService
                                     Throw New FileNotFoundException($"Security check failed. Filesize does not match.")
                                 End If
                             End If
-                            Dim UpdateSuccess As Boolean
+                            Dim ProgramClosed As Boolean
 
                             SendProgress(OperationStatus.InProgress, $"Checking if the program {GalProgram} is in use.", Now, 50, GalProgramOption, ProgressStatus.Processing, InstallVersion, "")
 
                             Select Case True
                                 Case KillGalProgramBeforeUpdate
                                     SendProgress(OperationStatus.InProgress, $"Trying to kill the {GalProgram} application.", Now, 51, GalProgramOption, ProgressStatus.Processing, InstallVersion, "")
-                                    UpdateSuccess = GalProgramUtilities.KillGalProgram(GalProgram)
+                                    ProgramClosed = GalProgramUtilities.KillGalProgram(GalProgram)
                                 Case WaitForGALProcessExit
                                     SendProgress(OperationStatus.InProgress, $"Waiting for the user to exit the {GalProgram} app.", Now, 51, GalProgramOption, ProgressStatus.Processing, InstallVersion, "")
-                                    UpdateSuccess = GalProgramUtilities.WaitForGalProcessExit(GalProgram, UpdateCanExpire, UpdateExpiration)
+                                    ProgramClosed = GalProgramUtilities.WaitForGalProcessExit(GalProgram, UpdateCanExpire, UpdateExpiration)
                                 Case CloseApplicationsGracefully
                                     SendProgress(OperationStatus.InProgress, $"Closing {GalProgram} application gracefully.", Now, 51, GalProgramOption, ProgressStatus.Processing, InstallVersion, "")
-                                    UpdateSuccess = GalProgramUtilities.CloseApplicationsGracefully(GalProgram)
+                                    ProgramClosed = GalProgramUtilities.CloseApplicationsGracefully(GalProgram)
                             End Select
 
                             If KillGalProgramBeforeUpdate Or WaitForGALProcessExit Or CloseApplicationsGracefully Then
-                                If Not UpdateSuccess And GalProgramUtilities.IsGalProgramRunning(GalProgram) Then
+                                If Not ProgramClosed And GalProgramUtilities.IsGalProgramRunning(GalProgram) Then
                                     Throw New Exception($"Program {GalProgram} is still open. The update service was unable to close or kill the program.")
                                 Else
                                     Select Case True

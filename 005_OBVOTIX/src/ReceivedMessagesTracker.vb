@@ -60,8 +60,8 @@ Public Class ReceivedMessagesTracker
 		End If
 	End Sub
 
-	Public Sub AddMessageIDs(MessageIDs As List(Of OBVOTIX.Galque.Message))
-		Dim UnReadMessages = MessageIDs.Where(
+	Public Sub AddMessageIDs(Messages As List(Of OBVOTIX.Galque.Message))
+		Dim UnReadMessages = Messages.Where(
 			Function(m)
 				Return Not PropertyVarMessagesIdRead.Contains(m.MessageID)
 			End Function).ToList
@@ -113,15 +113,15 @@ Public Class ReceivedMessagesTracker
 		End Try
 	End Sub
 
-	Public Function FilterUnreadMessages(messageIDsToCheck As List(Of OBVOTIX.Galque.Message)) As List(Of OBVOTIX.Galque.Message)
-		Return messageIDsToCheck.Where(
+	Public Function FilterUnreadMessages(messagesToCheck As List(Of OBVOTIX.Galque.Message)) As List(Of OBVOTIX.Galque.Message)
+		Return messagesToCheck.Where(
 			Function(m)
 				Return Not PropertyVarMessagesIdRead.Contains(m.MessageID)
 			End Function).ToList
 	End Function
 
-	Public Function FilterReadMessages(messageIDsToCheck As List(Of OBVOTIX.Galque.Message)) As List(Of OBVOTIX.Galque.Message)
-		Return messageIDsToCheck.Where(
+	Public Function FilterReadMessages(messagesToCheck As List(Of OBVOTIX.Galque.Message)) As List(Of OBVOTIX.Galque.Message)
+		Return messagesToCheck.Where(
 			Function(m)
 				Return PropertyVarMessagesIdRead.Contains(m.MessageID)
 			End Function).ToList
