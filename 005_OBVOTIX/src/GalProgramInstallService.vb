@@ -37,7 +37,7 @@ Public Class GalProgramInstallService
                 If ([Enum].TryParse(Value.Trim, True, OutCode)) Then
                     GalProgramOption = OutCode
                 Else
-                    GalProgramOption = -1
+                    GalProgramOption = GALProgramOption.UNKNOWN
                 End If
             Catch ex As Exception
 

@@ -76,7 +76,7 @@ Public Class GalProgramUninstallService
                 If [Enum].TryParse(value.Trim(), True, ParsedOption) Then
                     CurrentGalProgramOption = ParsedOption
                 Else
-                    CurrentGalProgramOption = -1
+                    CurrentGalProgramOption = GALProgramOption.UNKNOWN
                 End If
             Catch ex As Exception
 
