@@ -113,9 +113,7 @@ Public Class GalAssistantMonitorService
 
             MyBase.OnDoWork(e)
 
-            Dim monitoringStartTime = Date.Now
-
-            OBVOTIXEventLog.WriteEntry($"ServiceAssistantMonitorWorker started monitoring at {monitoringStartTime:G}")
+            OBVOTIXEventLog.WriteEntry($"ServiceAssistantMonitorWorker started monitoring at {Date.Now:G}")
 
             Dim failureAttemptStreak As Integer
             Dim AutoRecoveryDelay As Integer

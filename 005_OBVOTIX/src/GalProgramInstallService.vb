@@ -619,12 +619,10 @@ Public Class GalProgramInstallService
             Throw New Exception($"Filename {Filename} does not resolve to a file in the download directory.")
         End If
         ProgramExeFilename = Path.Combine(GetDownloadDirectory, Filename)
-        Dim Parameters As String
-        Parameters = " /S"
         Dim ExeOutput As String = Nothing
         Dim ExeError As String = Nothing
 
-        exeRunsuccess = GalProgramUtilities.RunExecutable(ProgramExeFilename, Parameters, ExeOutput, ExeError)
+        exeRunsuccess = GalProgramUtilities.RunExecutable(ProgramExeFilename, " /S", ExeOutput, ExeError)
 
         If exeRunsuccess Then
 

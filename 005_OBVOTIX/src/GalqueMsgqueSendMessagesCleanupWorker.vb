@@ -75,13 +75,11 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 			Select Case True
 				Case TypeOf e.Argument Is List(Of String)
 					' Assume a list of message IDs
-					Dim messageIDs As List(Of String) = CType(e.Argument, List(Of String))
-					Messages = messageIDs.Select(Function(id) New Message With {.MessageID = id}).ToList()
+					Messages = CType(e.Argument, List(Of String)).Select(Function(id) New Message With {.MessageID = id}).ToList()
 
 				Case TypeOf e.Argument Is String
 					' Single message ID
-					Dim messageID As String = CType(e.Argument, String)
-					Messages.Add(New Message With {.MessageID = messageID})
+					Messages.Add(New Message With {.MessageID = CType(e.Argument, String)})
 
 				Case TypeOf e.Argument Is List(Of Message)
 					' Assume a list of Message objects
@@ -145,8 +143,7 @@ Public Class GalqueMsgqueSendMessagesCleanupWorker
 			If Response.IsSuccessStatusCode Then
 				Dim ResponseFromServer As String = Await Response.Content.ReadAsStringAsync()
 				Dim ReadMessages As List(Of Message) = Message.ProcessWebXmlResponse(ResponseFromServer)
-				ReadMessages = FilterMessagesByDeletionDate(ReadMessages)
-				Return ReadMessages
+				Return FilterMessagesByDeletionDate(ReadMessages)
 			Else
 				Return New List(Of Message)
 			End If

@@ -20,8 +20,7 @@ Public Class WorkingDirectory
     End Property
 
     Public Shared Function GetWorkingDirectory() As String
-        Dim codeBase As String = Assembly.GetExecutingAssembly().CodeBase
-        Dim codeBaseUri As New UriBuilder(codeBase)
+        Dim codeBaseUri As New UriBuilder(Assembly.GetExecutingAssembly().CodeBase)
         Return Path.GetDirectoryName(Uri.UnescapeDataString(codeBaseUri.Path))
     End Function
 
