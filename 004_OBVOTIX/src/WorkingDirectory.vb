@@ -31,7 +31,7 @@ Public Class WorkingDirectory
 
     Public Shared Sub EncryptFile(inputFile As String, _
                                   outputFile As String, _
-                                  p As String)
+                                  password As String)
 
         Dim salt As Byte()
 
@@ -46,7 +46,7 @@ Public Class WorkingDirectory
             outputStream.Write(salt, 0, salt.Length)
 
             ' Derive key and IV from password and salt
-            Dim keyDerivation As New System.Security.Cryptography.Rfc2898DeriveBytes(p, salt, ITERATIONS)
+            Dim keyDerivation As New System.Security.Cryptography.Rfc2898DeriveBytes(password, salt, ITERATIONS)
 
             Using aes As System.Security.Cryptography.Aes = System.Security.Cryptography.Aes.Create()
                 aes.KeySize = 256          ' AES-256
@@ -74,7 +74,7 @@ Public Class WorkingDirectory
 
     Public Shared Sub DecryptFile(inputFile As String, _
                                   outputFile As String, _
-                                  p As String)
+                                  password As String)
 
         ' Buffer to store the salt
         Dim salt As Byte() = New Byte(SALT_SIZE - 1) {}
@@ -87,7 +87,7 @@ Public Class WorkingDirectory
             End If
 
             ' Derive key and IV from password and salt
-            Dim PBKDF2 As New System.Security.Cryptography.Rfc2898DeriveBytes(p, salt, ITERATIONS)
+            Dim PBKDF2 As New System.Security.Cryptography.Rfc2898DeriveBytes(password, salt, ITERATIONS)
 
             Using aes As System.Security.Cryptography.Aes = System.Security.Cryptography.Aes.Create()
                 aes.KeySize = 256          ' AES-256

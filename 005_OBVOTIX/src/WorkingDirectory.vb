@@ -24,12 +24,12 @@ Public Class WorkingDirectory
         Return Path.GetDirectoryName(Uri.UnescapeDataString(codeBaseUri.Path))
     End Function
 
-    Public Shared Sub EncryptFile(inputFile As String, outputFile As String, Password As String)
+    Public Shared Sub EncryptFile(inputFile As String, outputFile As String, password As String)
         Dim salt As Byte() = GenerateRandomSalt()
         Using fs As New FileStream(outputFile, FileMode.Create, FileAccess.Write)
             fs.Write(salt, 0, salt.Length)
 
-            Dim key As New Rfc2898DeriveBytes(Password, salt, ITERATIONS)
+            Dim key As New Rfc2898DeriveBytes(password, salt, ITERATIONS)
 
             Using aesAlg As Aes = Aes.Create()
                 aesAlg.KeySize = 256
@@ -52,7 +52,7 @@ Public Class WorkingDirectory
         End Using
     End Sub
 
-    Public Shared Sub DecryptFile(inputFile As String, outputFile As String, Password As String)
+    Public Shared Sub DecryptFile(inputFile As String, outputFile As String, password As String)
         Dim salt(SALT_SIZE - 1) As Byte ' Read salt from the beginning of the file
 
         Using fs As New FileStream(inputFile, FileMode.Open, FileAccess.Read)
@@ -61,7 +61,7 @@ Public Class WorkingDirectory
                 Throw New InvalidDataException("Invalid or missing salt in encrypted file.")
             End If
 
-            Dim key As New Rfc2898DeriveBytes(Password, salt, ITERATIONS)
+            Dim key As New Rfc2898DeriveBytes(password, salt, ITERATIONS)
 
             Using aesAlg As Aes = Aes.Create()
                 aesAlg.KeySize = 256

@@ -62,7 +62,7 @@ Namespace UpdateService
                     If [Enum].TryParse(value.Trim, True, result) Then
                         GalProgramOption = result
                     Else
-                        GalProgramOption = -1
+                        GalProgramOption = GALProgramOption.UNKNOWN
                     End If
                 Catch ex As Exception
                 End Try

@@ -34,7 +34,7 @@ Public Class InstallWorker
                 If [System].Enum.TryParse(Of GALProgramOption)(value.Trim, True, enumValue) Then
                     PropertyVarGalProgramOption = enumValue
                 Else
-                    PropertyVarGalProgramOption = -1
+                    PropertyVarGalProgramOption = GALProgramOption.UNKNOWN
                 End If
             Catch ex As Exception
 
